@@ -139,7 +139,7 @@ Public Class Form1
             panellog = functions.ReadConfigFile("[PANEL-LOG]", Application.StartupPath + "\setup\config.txt")
 
             tempConfig.panellog = False
-            If (panellog = "true") Then tempConfig.panellog = True
+            If (LCase(panellog) = "true") Then tempConfig.panellog = True
 
             ' CONTROLLO SE ESISTE IL NOME DELLO SPAZIO
             EyescCloudSpace = functions.ReadConfigFile("[SPACE-NAME]", Application.StartupPath + "\setup\config.txt")
@@ -368,7 +368,7 @@ Public Class Form1
 
             Dim i As Integer = 0
             For Each nome In nomi
-                WriteConfigFile("[" + nome + "]", valori(i), Application.StartupPath + "\setup\config.txt")
+                functions.WriteConfigFile("[" + nome + "]", valori(i), Application.StartupPath + "\setup\config.txt")
                 i = i + 1
             Next
 
@@ -652,7 +652,7 @@ Public Class Form1
     Public Async Function StartImportDB() As Task
 
         LogMessage("StartImportDB ", Color.Pink, True, True)
-        Await Task.Run(Sub() ImportDBSQL())
+        Await Task.Run(Sub() StartImport())
 
     End Function
 
@@ -1906,12 +1906,12 @@ Public Class Form1
 
             mReaderList = New ArrayList
             mCriticalSection = New Object
-            mReaderListThread = New TReaderListThread(mPCSCDeviceContext, mCriticalSection)
+            mReaderListThread = New TReaderListThread()
 
             'Initialize the thread and hook the OnChange event
-            AddHandler mReaderListThread.OnChange, AddressOf ReaderListChanged
+            AddHandler mReaderListThread.ReaderListChanged, AddressOf ReaderListChanged
             'Create and start the thread
-            mReaderListThreadThread = New Thread(AddressOf mReaderListThread.WorkerThread)
+            mReaderListThreadThread = New Thread(AddressOf mReaderListThread.ThreadProc)
             'This is needed for PC/SC calls to work properly
             mReaderListThreadThread.SetApartmentState(ApartmentState.MTA)
             mReaderListThreadThread.Start()

@@ -293,6 +293,9 @@ Public Class PCSC
         Public Const SCARD_SCOPE_USER As UInt32 = &H0     ' The context is a user context, and any database operations are performed within the domain of the user. 
         Public Const SCARD_SCOPE_TERMINAL As UInt32 = &H1 ' The context is that of the current terminal, and any database operations are performed within the domain of that terminal. 
         Public Const SCARD_SCOPE_SYSTEM As UInt32 = &H2
+        Public Enum TScope As UInt32
+            scUser = SCARD_SCOPE_USER
+        End Enum
         ' COnnection
         Public Const SCARD_SHARE_EXCLUSIVE As UInt32 = &H1
         Public Const SCARD_SHARE_SHARED As UInt32 = &H2

@@ -57,6 +57,19 @@ Public Class TReaderObject
         End Get
     End Property
 
+    Sub New(ByVal ReaderName As String, ByVal PCSCDeviceContext As IntPtr)
+        mReaderName = ReaderName
+        mPCSCDeviceContext = PCSCDeviceContext
+        mCardHandle = Form1.INVALID_HANDLE_VALUE
+        ' Captured here, on the window's thread, so that CardStateChanged is raised there.
+        mContext = Threading.SynchronizationContext.Current
+        If mContext Is Nothing Then
+            mContext = New System.Threading.SynchronizationContext()
+        End If
+        mCardStateThread = New TCardStateThread(Me)
+        mCardStateThreadThread = New System.Threading.Thread(AddressOf mCardStateThread.ThreadProc)
+    End Sub
+
     Protected Overrides Sub Finalize()
         MyBase.Finalize()
     End Sub
