@@ -351,7 +351,7 @@ Public Class Form1
     Public Sub DownloadFileContent()
 
         Dim myWebClient As New System.Net.WebClient
-        Dim remoteUri As String = "http://card.optic-portal.example/images/LogoOXO.png"
+        Dim remoteUri As String = SERVER_CLOUD + "images/LogoOXO.png"
         myWebClient.DownloadFileAsync(New Uri(remoteUri), "c:\LogoOXO.png")
 
     End Sub
@@ -1058,7 +1058,7 @@ Public Class Form1
         End Try
     End Sub
 
-    Private Sub Form1_FormClosed(sender As System.Object, e As System.Windows.Forms.FormClosedEventArgs)
+    Private Sub Form1_FormClosed(sender As System.Object, e As System.Windows.Forms.FormClosedEventArgs) Handles MyBase.FormClosed
         Try
             LogMessage("Form1_FormClosed ", Color.Pink, True, True)
 
@@ -1889,6 +1889,13 @@ Public Class Form1
             RichiestoAggiornamentoDBOffline = False
             configEyesCard = New ConfigFile()
 
+            ' the portal's address can be pointed elsewhere by setup\config.txt
+            Dim serverCloud As String = functions.ReadConfigFile("[SERVER-CLOUD]", Application.StartupPath + "\setup\config.txt")
+            If (serverCloud <> "") Then
+                SERVER_CLOUD = serverCloud
+                SERVER_CLOUD_DOMAIN = serverCloud
+            End If
+
             ' ESCO IN MODALITA ONLINE CON IL CARD READER
             Dim rpres As Boolean
             Dim readerName As String
@@ -1947,6 +1954,9 @@ Public Class Form1
             'make hooking into Network status event so that app will know when network status is changed
             AddHandler Me.myNetworkAvailabilityChanged, AddressOf Me.CallbackNetworkChange
             AddHandler NetworkChange.NetworkAvailabilityChanged, AddressOf CallbackNetworkChange
+
+            ' the first page: the login page when the portal answers, else the offline page
+            RaiseEvent myNetworkAvailabilityChanged(Me, CType(Activator.CreateInstance(GetType(NetworkAvailabilityEventArgs), Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance, Nothing, New Object() {test()}, Nothing), NetworkAvailabilityEventArgs))
 
 
 
@@ -2479,7 +2489,7 @@ Public Class Form1
         Try
             Dim sr As StreamReader
             Dim risposta As String
-            Dim request As System.Net.WebRequest = System.Net.WebRequest.Create("https://card.optic-portal.example/app-check.htm")
+            Dim request As System.Net.WebRequest = System.Net.WebRequest.Create(SERVER_CLOUD + "app-check.htm")
             Dim response As System.Net.WebResponse = request.GetResponse()
             sr = New StreamReader(response.GetResponseStream())
             risposta = sr.ReadToEnd()
@@ -2599,7 +2609,7 @@ Public Class Form1
 
 
                 'Create New Request Object Webservice
-                Dim Datarequest As System.Net.WebRequest = System.Net.WebRequest.Create("http://card.optic-portal.example/webservice.php")
+                Dim Datarequest As System.Net.WebRequest = System.Net.WebRequest.Create(SERVER_CLOUD + "webservice.php")
 
                 Dim param As String = "code=" + key.ToString()
 
