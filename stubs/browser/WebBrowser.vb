@@ -54,6 +54,9 @@ Namespace Mono.WebKit
 
         Private Function Load(handle As IntPtr) As Boolean
             control = TryCast(System.Windows.Forms.Control.FromHandle(handle), System.Windows.Forms.WebBrowser)
+            ' Mono's WebBrowser would shut the engine down from the finalizer thread, where the
+            ' engine's proxy can't be called; a control that is disposed shuts it down itself.
+            If control IsNot Nothing Then GC.SuppressFinalize(control)
             SyncLock instances
                 If control IsNot Nothing Then instances.Add(control)
                 If Not consoleStarted Then
@@ -67,6 +70,7 @@ Namespace Mono.WebKit
         End Function
 
         Public Sub Go(url As String)
+            If url = "" Then url = "about:blank"
             Out("navigate: " + url)
             Dim loader As New Threading.Thread(Sub() LoadPage(url))
             loader.IsBackground = True

@@ -1,0 +1,263 @@
+' Tests through QuaroTia's own window (Form1's default instance, shown as the program shows it),
+' with the stand-ins of stubs/: the browser engine prints navigations and scripts on standard
+' output, which the tests read; the card reader works on the folder QUAROTIA_CARDS.
+Public Module Program
+    Public ReadOnly Output As New StringWriter()
+    Public ReadOnly Setup As String = Path.Combine(Windows.Forms.Application.StartupPath, "setup")
+    Public ReadOnly Cards As String = Environment.GetEnvironmentVariable("QUAROTIA_CARDS")
+    Public ReadOnly PortalPort As Integer = 8651
+    Private ReadOnly capture As TextWriter = TextWriter.Synchronized(Output)
+    Private shown As QuaroTia.Form1
+    Private portal As Net.HttpListener
+
+    ' The program's window, started once with the portal pointed at the tests' own portal.
+    Public Function Window() As QuaroTia.Form1
+        If shown Is Nothing Then
+            If Directory.Exists(Setup) Then Directory.Delete(Setup, True)
+            QuaroTia.functions.WriteConfigFile("[SERVER-CLOUD]", "http://127.0.0.1:" + PortalPort.ToString() + "/", Path.Combine(Setup, "config.txt"))
+            StartPortal()
+            Seen()
+            shown = Global.QuaroTia.My.MyProject.Forms.Form1
+            shown.Show()
+            WaitUntil(Function() shown.WebBrowser1.Document IsNot Nothing, "a first page")
+        End If
+        Return shown
+    End Function
+
+    Public Sub Close()
+        If shown IsNot Nothing Then shown.Close()
+    End Sub
+
+    ' A portal that answers every page with the mark of the portal's pages.
+    Public Sub StartPortal()
+        portal = New Net.HttpListener()
+        portal.Prefixes.Add("http://127.0.0.1:" + PortalPort.ToString() + "/")
+        portal.Start()
+        portal.BeginGetContext(AddressOf Answer, portal)
+    End Sub
+
+    Public Sub StopPortal()
+        portal.Close()
+    End Sub
+
+    Private Sub Answer(result As IAsyncResult)
+        Dim listener As Net.HttpListener = CType(result.AsyncState, Net.HttpListener)
+        Try
+            Dim context As Net.HttpListenerContext = listener.EndGetContext(result)
+            listener.BeginGetContext(AddressOf Answer, listener)
+            Dim body As Byte() = Text.Encoding.UTF8.GetBytes("<div class=""mycontainer"">OK</div>")
+            context.Response.OutputStream.Write(body, 0, body.Length)
+            context.Response.Close()
+        Catch ex As Exception
+        End Try
+    End Sub
+
+    ' A mark in what the page got (the engine stand-in's standard output, which the tests read).
+    Public Function Seen() As Integer
+        If Console.Out IsNot capture Then Console.SetOut(capture)
+        Return Output.ToString().Length
+    End Function
+
+    ' What the page got since the mark, waiting (with the window's events running) until it holds text.
+    Public Function WaitFor(text As String, from As Integer, Optional seconds As Integer = 10) As String
+        WaitUntil(Function() Output.ToString().IndexOf(text, from, StringComparison.Ordinal) >= 0, text, seconds)
+        Return Output.ToString().Substring(from)
+    End Function
+
+    Public Sub WaitUntil(condition As Func(Of Boolean), what As String, Optional seconds As Integer = 10)
+        Dim limit As DateTime = DateTime.Now.AddSeconds(seconds)
+        While Not condition()
+            If DateTime.Now > limit Then Assert.Fail("waited in vain for " + what + "; the page got: " + Output.ToString() + vbLf + "the log: " + shown.Memo.Text)
+            Windows.Forms.Application.DoEvents()
+            Threading.Thread.Sleep(20)
+        End While
+    End Sub
+
+    Public Sub Pause(seconds As Double)
+        Dim limit As DateTime = DateTime.Now.AddSeconds(seconds)
+        While DateTime.Now < limit
+            Windows.Forms.Application.DoEvents()
+            Threading.Thread.Sleep(20)
+        End While
+    End Sub
+
+    ' A card in the reader's file: type 3 (1K) or 6 (256 bytes), with its PIN as hex.
+    Public Sub InsertCard(reader As String, type As Integer, pinHex As String)
+        Dim size As Integer = If(type = 3, 1024, 256)
+        File.WriteAllText(Path.Combine(Cards, reader + ".card"), "TYPE=" + type.ToString() + vbLf + "PIN=" + pinHex + vbLf + "MEMORY=" + New String("F"c, size * 2) + vbLf)
+    End Sub
+
+    Public Function CardMemory(reader As String) As String
+        For Each line As String In File.ReadAllLines(Path.Combine(Cards, reader + ".card"))
+            If line.StartsWith("MEMORY=") Then
+                Dim hex As String = line.Substring(7)
+                Dim text As New Text.StringBuilder()
+                For i As Integer = 0 To hex.Length - 2 Step 2
+                    text.Append(ChrW(Convert.ToInt32(hex.Substring(i, 2), 16)))
+                Next
+                Return text.ToString()
+            End If
+        Next
+        Return ""
+    End Function
+
+    Public Sub RemoveCard(reader As String)
+        File.Delete(Path.Combine(Cards, reader + ".card"))
+    End Sub
+End Module
+
+' The page's {nome: ..., valore: ...} object.
+Public Class Impostazioni
+    Public nome As String
+    Public valore As String
+End Class
+
+<TestFixture()>
+Public Class SetupAndSettingsTests
+
+    <Test()>
+    Public Sub FirstRunWritesTheSetupAndTheDatabaseFolderThenGetDatabasePathAnswersThePage()
+        Dim w As QuaroTia.Form1 = Window()
+        File.Delete(Path.Combine(Setup, "config.txt"))
+        WaitUntil(Function() w.WebBrowser1.Document IsNot Nothing, "a loaded page")
+        Dim from As Integer = Seen()
+        w.getDatabasePath()
+
+        Dim config As String = Path.Combine(Setup, "config.txt")
+        Dim archivi As String = Windows.Forms.Application.StartupPath + "\archivi"
+        Assert.AreEqual("1", QuaroTia.functions.ReadConfigFile("[FISRT]", config))
+        Assert.AreEqual(archivi, QuaroTia.functions.ReadConfigFile("[DATABASE-PATH]", config))
+        Assert.AreEqual(archivi, w.configEyesCard.dbpath)
+        Assert.IsTrue(Directory.Exists(Path.Combine(Windows.Forms.Application.StartupPath, "archivi")))
+        StringAssert.Contains("script: setDatabasePath(", WaitFor("setDatabasePath", from))
+    End Sub
+
+    <Test()>
+    Public Sub WriteConfigAndSaveImpostazioniStoreEachEntryOnce()
+        Dim w As QuaroTia.Form1 = Window()
+        Dim config As String = Path.Combine(Setup, "config.txt")
+        w.writeConfig("[COLORE]", "blu")
+        w.saveImpostazioni(New Impostazioni With {.nome = "A|B", .valore = "1|2"})
+        w.saveImpostazioni(New Impostazioni With {.nome = "A", .valore = "3"})
+
+        Assert.AreEqual("blu", QuaroTia.functions.ReadConfigFile("[COLORE]", config))
+        Assert.AreEqual("3", QuaroTia.functions.ReadConfigFile("[A]", config))
+        Assert.AreEqual("2", QuaroTia.functions.ReadConfigFile("[B]", config))
+        Assert.AreEqual(1, File.ReadAllLines(config).Count(Function(l) l.StartsWith("[A]=")))
+    End Sub
+
+    <Test()>
+    Public Sub AMissingTagOrFileReadsEmpty()
+        Assert.AreEqual("", QuaroTia.functions.ReadConfigFile("[NESSUNO]", Path.Combine(Setup, "config.txt")))
+        Assert.AreEqual("", QuaroTia.functions.ReadConfigFile("[PATH]", Path.Combine(Setup, "nessuno.txt")))
+    End Sub
+
+    <Test()>
+    Public Sub TheLogPanelShownFromThePageStaysShownAfterSetup()
+        Dim w As QuaroTia.Form1 = Window()
+        w.showHideLogWindow(True)
+        w.PanelLog.Visible = False
+        w.initQuaroTiaSetup()
+        Assert.IsTrue(w.PanelLog.Visible)
+        w.showHideLogWindow(False)
+        w.initQuaroTiaSetup()
+        Assert.IsFalse(w.PanelLog.Visible)
+    End Sub
+End Class
+
+<TestFixture()>
+Public Class ConnectionTests
+
+    ' Job 3: the portal gone -> offline page and "No Connection Available"; back -> start.php.
+    <Test()>
+    Public Sub ThePortalGoingAndComingSwitchesOfflineAndBackOnline()
+        Dim w As QuaroTia.Form1 = Window()
+        Dim from As Integer = Seen()
+        StopPortal()
+        Try
+            WaitFor("serveroffline.html", from, 15)
+            WaitUntil(Function() w.ToolStripConnectionStatus.Text = "No Connection Available", "the offline state")
+        Finally
+            StartPortal()
+        End Try
+        from = Seen()
+        StringAssert.Contains("navigate: http://127.0.0.1:" + PortalPort.ToString() + "/start.php", WaitFor("start.php", from, 15))
+        WaitUntil(Function() w.ToolStripConnectionStatus.Text = "Pronto", "the online state")
+    End Sub
+End Class
+
+<TestFixture()>
+Public Class CardTests
+    Private Const Reader As String = "Lettore1"
+    Private Const FamilyPin As String = "5045" ' strPinEyesCard of the program, "PE"
+
+    <SetUp()>
+    Public Sub AttachReader()
+        Dim w As QuaroTia.Form1 = Window()
+        File.WriteAllText(Path.Combine(Cards, Reader + ".reader"), "")
+        WaitUntil(Function() w.ToolStripCardReader.Text.StartsWith("CardReader Connected"), "the reader")
+        w.setLog("ALL")
+    End Sub
+
+    <TearDown()>
+    Public Sub TakeOutCard()
+        If File.Exists(Path.Combine(Cards, Reader + ".card")) Then
+            RemoveCard(Reader)
+            Pause(1)
+        End If
+        Window().InitLoginPage()
+    End Sub
+
+    ' Job 2.
+    <Test()>
+    Public Sub DetachingAndAttachingTheReaderUpdatesTheStatusBar()
+        Dim w As QuaroTia.Form1 = Window()
+        File.Delete(Path.Combine(Cards, Reader + ".reader"))
+        WaitUntil(Function() w.ToolStripCardReader.Text.StartsWith("NO CardReader Connected"), "the reader gone")
+        File.WriteAllText(Path.Combine(Cards, Reader + ".reader"), "")
+        WaitUntil(Function() w.ToolStripCardReader.Text.StartsWith("CardReader Connected"), "the reader back")
+    End Sub
+
+    ' Jobs 5 and 6: a blank family card asks the page to initialise it; initEyesCard writes it.
+    <Test()>
+    Public Sub ABlankFamilyCardIsInitialisedAndThenShownWithItsOwnerAndGroup()
+        Dim w As QuaroTia.Form1 = Window()
+        w.initIsLogged("7")
+        w.SetSoftwareCardFromPage(New With {.idgruppo = "3", .idutente = "7", .ragsoc = "Ottica Rossi"})
+        Dim from As Integer = Seen()
+        InsertCard(Reader, 3, FamilyPin)
+        WaitFor("script: jsInitEyesCard()", from)
+
+        from = Seen()
+        w.initEyesCard(123, 50)
+        Dim page As String = WaitFor("check_card.php", from)
+        StringAssert.Contains("tipocard=eyes&idgruppo=3&idutente=7&idcard=000123", page)
+        Dim memory As String = CardMemory(Reader)
+        Assert.AreEqual("FC", memory.Substring(24, 2))
+        Assert.AreEqual(New String(ChrW(3), 1), memory.Substring(28, 1))
+        Assert.AreEqual(New String(ChrW(0), 2) + ChrW(7), memory.Substring(29, 3))
+        Assert.AreEqual("000123", memory.Substring(32, 6))
+        Assert.AreEqual("C1", memory.Substring(45, 2))
+
+    End Sub
+
+    ' The PIN rule: a card that doesn't take the family PIN is not read.
+    <Test()>
+    Public Sub AFamilyCardWithAnotherPinIsNotRead()
+        Dim w As QuaroTia.Form1 = Window()
+        w.initIsLogged("7")
+        Dim from As Integer = Seen()
+        InsertCard(Reader, 3, "FFFF")
+        WaitUntil(Function() w.Memo.Text.Contains("MCardVerifyPIN Failed"), "the failed PIN check")
+        Pause(1)
+        Assert.IsFalse(Output.ToString().Substring(from).Contains("jsInitEyesCard"))
+    End Sub
+
+    ' Job 7, with no card.
+    <Test()>
+    Public Sub UpdatingPointsWithNoCardTellsThePage()
+        Dim from As Integer = Seen()
+        Window().updateCard("123", 5)
+        WaitFor("script: showAlert(""La card non è inserita nel lettore."")", from)
+    End Sub
+End Class
