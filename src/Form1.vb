@@ -1921,6 +1921,7 @@ Public Class Form1
             mReaderListThreadThread = New Thread(AddressOf mReaderListThread.ThreadProc)
             'This is needed for PC/SC calls to work properly
             mReaderListThreadThread.SetApartmentState(ApartmentState.MTA)
+            mReaderListThreadThread.IsBackground = True
             mReaderListThreadThread.Start()
 
             'Create Reader list - this code is needed to properly initialize the reader list box data source

@@ -68,6 +68,8 @@ Public Class TReaderObject
         End If
         mCardStateThread = New TCardStateThread(Me)
         mCardStateThreadThread = New System.Threading.Thread(AddressOf mCardStateThread.ThreadProc)
+        ' the poll ends with the program, whether or not the window's closing reaches Dispose
+        mCardStateThreadThread.IsBackground = True
     End Sub
 
     Protected Overrides Sub Finalize()
