@@ -652,7 +652,8 @@ Public Class Form1
     Public Async Function StartImportDB() As Task
 
         LogMessage("StartImportDB ", Color.Pink, True, True)
-        Await Task.Run(Sub() StartImport())
+        ' the import sends its rows to this window's page, so it runs on the window's thread
+        Await Task.Run(Sub() Invoke(New MethodInvoker(AddressOf StartImport)))
 
     End Function
 

@@ -9,6 +9,8 @@ Public Module Program
     Private ReadOnly capture As TextWriter = TextWriter.Synchronized(Output)
     Private shown As QuaroTia.Form1
     Private portal As Net.HttpListener
+    ' What the tests' portal answers to webservice.php.
+    Public PortalUpdates As String = ""
 
     ' The program's window, started once with the portal pointed at the tests' own portal.
     Public Function Window() As QuaroTia.Form1
@@ -19,8 +21,12 @@ Public Module Program
             Seen()
             shown = Global.QuaroTia.My.MyProject.Forms.Form1
             shown.Show()
-            WaitUntil(Function() shown.WebBrowser1.Document IsNot Nothing, "a first page")
         End If
+        ' as under the program's message loop; and the page calls only from a loaded page
+        If Not TypeOf Threading.SynchronizationContext.Current Is Windows.Forms.WindowsFormsSynchronizationContext Then
+            Threading.SynchronizationContext.SetSynchronizationContext(New Windows.Forms.WindowsFormsSynchronizationContext())
+        End If
+        WaitUntil(Function() shown.WebBrowser1.Document IsNot Nothing, "a loaded page")
         Return shown
     End Function
 
@@ -45,7 +51,9 @@ Public Module Program
         Try
             Dim context As Net.HttpListenerContext = listener.EndGetContext(result)
             listener.BeginGetContext(AddressOf Answer, listener)
-            Dim body As Byte() = Text.Encoding.UTF8.GetBytes("<div class=""mycontainer"">OK</div>")
+            Dim page As String = "<div class=""mycontainer"">OK</div>"
+            If context.Request.Url.AbsolutePath = "/webservice.php" Then page = PortalUpdates
+            Dim body As Byte() = Text.Encoding.UTF8.GetBytes(page)
             context.Response.OutputStream.Write(body, 0, body.Length)
             context.Response.Close()
         Catch ex As Exception
@@ -70,6 +78,7 @@ Public Module Program
             If DateTime.Now > limit Then Assert.Fail("waited in vain for " + what + "; the page got: " + Output.ToString() + vbLf + "the log: " + shown.Memo.Text)
             Windows.Forms.Application.DoEvents()
             Threading.Thread.Sleep(20)
+            Seen()
         End While
     End Sub
 
@@ -119,7 +128,6 @@ Public Class SetupAndSettingsTests
     Public Sub FirstRunWritesTheSetupAndTheDatabaseFolderThenGetDatabasePathAnswersThePage()
         Dim w As QuaroTia.Form1 = Window()
         File.Delete(Path.Combine(Setup, "config.txt"))
-        WaitUntil(Function() w.WebBrowser1.Document IsNot Nothing, "a loaded page")
         Dim from As Integer = Seen()
         w.getDatabasePath()
 

@@ -4,7 +4,7 @@ Public Class TestMain
     Public Shared Sub Main()
         Dim runner As New NUnit.Framework.Api.NUnitTestAssemblyRunner(New NUnit.Framework.Api.DefaultTestAssemblyBuilder())
         runner.Load(GetType(TestMain).Assembly, New Dictionary(Of String, Object) From {{"NumberOfTestWorkers", 0}})
-        Dim result As NUnit.Framework.Interfaces.ITestResult = runner.Run(NUnit.Framework.Internal.TestListener.NULL, NUnit.Framework.Internal.TestFilter.Empty)
+        Dim result As NUnit.Framework.Interfaces.ITestResult = runner.Run(Nothing, NUnit.Framework.Internal.TestFilter.Empty)
         Program.Close()
         Report(result)
         Console.WriteLine(result.PassCount.ToString() + " passed, " + result.FailCount.ToString() + " failed")

@@ -72,9 +72,13 @@ Namespace Mono.WebKit
         Public Sub Go(url As String)
             If url = "" Then url = "about:blank"
             Out("navigate: " + url)
-            Dim loader As New Threading.Thread(Sub() LoadPage(url))
-            loader.IsBackground = True
-            loader.Start()
+            If control IsNot Nothing AndAlso control.Parent Is Nothing Then
+                ' a control still being made (its designer sets Url): the load waits for the window
+                control.BeginInvoke(New Action(Sub() LoadPage(url)))
+            Else
+                ' at once, as Mono's WebBrowser has no Document from Navigate until the load has finished
+                LoadPage(url)
+            End If
         End Sub
 
         Private Sub LoadPage(url As String)
@@ -105,8 +109,8 @@ Namespace Mono.WebKit
         End Sub
 
         Private Sub Raise(action As Action)
-            If control IsNot Nothing AndAlso control.IsHandleCreated Then
-                control.BeginInvoke(action)
+            If control IsNot Nothing AndAlso control.InvokeRequired Then
+                control.Invoke(action)
             Else
                 action()
             End If
