@@ -14,6 +14,10 @@ Public Module Program
 
     ' The program's window, started once with the portal pointed at the tests' own portal.
     Public Function Window() As QuaroTia.Form1
+        ' as under the program's message loop
+        If Not TypeOf Threading.SynchronizationContext.Current Is Windows.Forms.WindowsFormsSynchronizationContext Then
+            Threading.SynchronizationContext.SetSynchronizationContext(New Windows.Forms.WindowsFormsSynchronizationContext())
+        End If
         If shown Is Nothing Then
             If Directory.Exists(Setup) Then Directory.Delete(Setup, True)
             QuaroTia.functions.WriteConfigFile("[SERVER-CLOUD]", "http://127.0.0.1:" + PortalPort.ToString() + "/", Path.Combine(Setup, "config.txt"))
@@ -22,10 +26,7 @@ Public Module Program
             shown = Global.QuaroTia.My.MyProject.Forms.Form1
             shown.Show()
         End If
-        ' as under the program's message loop; and the page calls only from a loaded page
-        If Not TypeOf Threading.SynchronizationContext.Current Is Windows.Forms.WindowsFormsSynchronizationContext Then
-            Threading.SynchronizationContext.SetSynchronizationContext(New Windows.Forms.WindowsFormsSynchronizationContext())
-        End If
+        ' the page calls only from a loaded page
         WaitUntil(Function() shown.WebBrowser1.Document IsNot Nothing, "a loaded page")
         Return shown
     End Function
@@ -259,6 +260,148 @@ Public Class CardTests
         WaitUntil(Function() w.Memo.Text.Contains("MCardVerifyPIN Failed"), "the failed PIN check")
         Pause(1)
         Assert.IsFalse(Output.ToString().Substring(from).Contains("jsInitEyesCard"))
+    End Sub
+
+    Private Sub LogIn(owner As String)
+        Window().initIsLogged(owner)
+        Window().SetSoftwareCardFromPage(New With {.idgruppo = "3", .idutente = owner, .ragsoc = "Ottica Rossi"})
+    End Sub
+
+    ' A family card initialised by the program for owner 7, group 3, card 000123.
+    Private Sub InitialisedFamilyCard()
+        LogIn("7")
+        Dim from As Integer = Seen()
+        InsertCard(Reader, 3, FamilyPin)
+        WaitFor("script: jsInitEyesCard()", from)
+        Window().initEyesCard(123, 50)
+        WaitFor("check_card.php", from)
+    End Sub
+
+    ' Job 7: the points go on the card, and the card is shown again.
+    <Test()>
+    Public Sub UpdatingPointsWritesThemOnTheCard()
+        InitialisedFamilyCard()
+        Dim from As Integer = Seen()
+        Window().updateCard("123", 80)
+        WaitFor("check_card.php", from)
+        Assert.AreEqual("000080", CardMemory(Reader).Substring(50, 6))
+    End Sub
+
+    ' Jobs 8 and 9: a gift card is initialised, then another owner may not write it.
+    <Test()>
+    Public Sub AGiftCardIsInitialisedAndAnotherOwnerMayNotWriteIt()
+        LogIn("7")
+        Dim from As Integer = Seen()
+        InsertCard(Reader, 6, "504743") ' strPinGiftCard, "PGC"
+        WaitFor("script: jsInitGiftCard()", from)
+        Window().initGiftCard(900, 100)
+        StringAssert.Contains("tipocard=gift&idutente=7&idcard=000900", WaitFor("check_card.php", from))
+        Assert.AreEqual("GiFt", CardMemory(Reader).Substring(24, 4))
+
+        LogIn("8")
+        from = Seen()
+        Window().updateGiftCard("000900", 80)
+        WaitFor("script: showAlert(""Non hai i permessi per scrivere sulla card inserita."")", from)
+        Assert.AreEqual("000100", CardMemory(Reader).Substring(28, 6))
+    End Sub
+
+    ' Jobs 10 and 11: a blank card made an access card reads back as one, with the values given.
+    <Test()>
+    Public Sub ABlankCardMadeAnAccessCardIsReadAsOne()
+        Dim w As QuaroTia.Form1 = Window()
+        InsertCard(Reader, 6, "FFFFFF")
+        WaitUntil(Function() w.Memo.Text.EndsWith("available" + vbLf) OrElse w.Memo.Text.EndsWith("available" + vbCrLf), "the card read")
+        w.CreaAccessCard("42", "Ottica Rossi", "3")
+        Dim card As String = File.ReadAllText(Path.Combine(Cards, Reader + ".card"))
+        RemoveCard(Reader)
+        Pause(1)
+        Dim from As Integer = Seen()
+        File.WriteAllText(Path.Combine(Cards, Reader + ".card"), card)
+        StringAssert.Contains("action=checkaccesscard&idutente=42&idgruppo=3&ragsoc=Ottica Rossi", WaitFor("check.php", from))
+        Assert.AreEqual("42", w.SoftwareCard.mcIdLicenza)
+        Assert.IsTrue(w.SoftwareCard.msPermessi(0).Punti)
+    End Sub
+
+    ' Job 12.
+    <Test()>
+    Public Sub CambiaPinChangesTheCardsPin()
+        Dim w As QuaroTia.Form1 = Window()
+        InsertCard(Reader, 6, "FFFFFF")
+        Pause(1)
+        w.CambiaPin("FFFFFF", "1234AB")
+        StringAssert.Contains("PIN=1234AB", File.ReadAllText(Path.Combine(Cards, Reader + ".card")))
+    End Sub
+
+    ' Jobs 13 and 14: the reset writes the header; SetCardIdUtente rewrites the owner.
+    <Test()>
+    Public Sub TheResetAndTheNewOwnerAreWrittenOnTheFamilyCard()
+        InitialisedFamilyCard()
+        LogIn("9")
+        Window().SetCardIdUtente("eyes")
+        Assert.AreEqual(New String(ChrW(0), 2) + ChrW(9), CardMemory(Reader).Substring(29, 3))
+        Window().resettaEyesCard()
+        Assert.AreEqual("--", CardMemory(Reader).Substring(24, 2))
+    End Sub
+
+    ' Job 15: the card taken out while logged in goes back to start.php, or rinnova.php.
+    <Test()>
+    Public Sub TakingTheCardOutGoesBackToTheStartOrTheRenewal()
+        InitialisedFamilyCard()
+        Dim from As Integer = Seen()
+        RemoveCard(Reader)
+        WaitFor("/start.php?cloudver=", from)
+        Window().initMustPay(True)
+        Try
+            InsertCard(Reader, 3, FamilyPin)
+            Pause(1)
+            from = Seen()
+            RemoveCard(Reader)
+            WaitFor("/rinnova.php?cloudver=", from)
+        Finally
+            Window().initMustPay(False)
+        End Try
+    End Sub
+
+    ' Job 16.
+    <Test()>
+    Public Sub InSilentModeAnInsertedCardIsNotRead()
+        LogIn("7")
+        Window().modalitaSilente(True, "ALL")
+        Try
+            Dim from As Integer = Seen()
+            InsertCard(Reader, 3, FamilyPin)
+            Pause(2)
+            StringAssert.DoesNotContain("jsInitEyesCard", Output.ToString().Substring(from))
+        Finally
+            Window().modalitaSilente(False, "ALL")
+        End Try
+    End Sub
+
+    ' Offline, a card of this licence shows its page; of another, the alert.
+    <Test()>
+    Public Sub OfflineOnlyTheLicencesOwnCardsAreShown()
+        Dim w As QuaroTia.Form1 = Window()
+        InitialisedFamilyCard()
+        Dim card As String = File.ReadAllText(Path.Combine(Cards, Reader + ".card"))
+        Dim from As Integer = Seen()
+        RemoveCard(Reader)
+        WaitFor("/start.php?cloudver=", from)
+        StopPortal()
+        Try
+            WaitUntil(Function() w.ToolStripConnectionStatus.Text = "No Connection Available", "the offline state", 15)
+            from = Seen()
+            File.WriteAllText(Path.Combine(Cards, Reader + ".card"), card)
+            WaitFor("archivio_card.html?idcard=000123", from)
+            RemoveCard(Reader)
+            Pause(1)
+            LogIn("8")
+            from = Seen()
+            File.WriteAllText(Path.Combine(Cards, Reader + ".card"), card)
+            WaitFor("script: ErrorAlert(""Non è possibile visualizzare card."")", from)
+        Finally
+            StartPortal()
+        End Try
+        WaitUntil(Function() w.ToolStripConnectionStatus.Text = "Pronto", "the online state", 15)
     End Sub
 
     ' Job 7, with no card.
