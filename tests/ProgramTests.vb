@@ -412,3 +412,43 @@ Public Class CardTests
         WaitFor("script: showAlert(""La card non è inserita nel lettore."")", from)
     End Sub
 End Class
+
+' The program as its users start it: the page console of the browser stand-in calls it.
+<TestFixture()>
+Public Class StartTests
+
+    ' Jobs 1 and 24: started, it answers the page's calls; closeProgram() ends it.
+    <Test()>
+    Public Sub ThePageCallsTheStartedProgramAndCloseProgramEndsIt()
+        Window()
+        QuaroTia.functions.WriteConfigFile("[SERVER-CLOUD]", "http://127.0.0.1:" + PortalPort.ToString() + "/", Path.Combine(Setup, "config.txt"))
+        Dim info As New ProcessStartInfo("mono", "QuaroTia.exe") With {.WorkingDirectory = Windows.Forms.Application.StartupPath, .UseShellExecute = False, .RedirectStandardInput = True, .RedirectStandardOutput = True}
+        Dim lines As Text.StringBuilder = New Text.StringBuilder()
+        Using program As Process = Process.Start(info)
+            AddHandler program.OutputDataReceived, Sub(sender, e)
+                                                       SyncLock lines
+                                                           lines.AppendLine(e.Data)
+                                                       End SyncLock
+                                                   End Sub
+            program.BeginOutputReadLine()
+            Try
+                Dim seen As Func(Of String, Boolean) = Function(text)
+                                                           SyncLock lines
+                                                               Return lines.ToString().Contains(text)
+                                                           End SyncLock
+                                                       End Function
+                WaitUntil(Function() seen("/login.php?cloudspace="), "the login page", 20)
+                Pause(1)
+                program.StandardInput.WriteLine("window.external.initIsLogged(""42"")")
+                program.StandardInput.WriteLine("window.external.getIdLicenza(""cb"")")
+                WaitUntil(Function() seen("script: cb(""42"")"), "the page's callback")
+                program.StandardInput.WriteLine("window.external.closeProgram()")
+                Assert.IsTrue(program.WaitForExit(10000), "the program still runs")
+            Catch ex As AssertionException
+                Assert.Fail(ex.Message.Split(";"c)(0) + "; the program printed: " + lines.ToString())
+            Finally
+                If Not program.HasExited Then program.Kill()
+            End Try
+        End Using
+    End Sub
+End Class
