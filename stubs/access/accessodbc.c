@@ -51,20 +51,21 @@ static char *access_sql(const SQLCHAR *sql, SQLINTEGER len) {
     return out;
 }
 
-SQLRETURN SQL_API SQLPrepare(SQLHSTMT stmt, SQLCHAR *sql, SQLINTEGER len) {
-    SQLRETURN (*f)(SQLHSTMT, SQLCHAR *, SQLINTEGER) = real("SQLPrepare");
+/* The SQLite driver's SQLPrepare or SQLExecDirect, on the statement turned into SQLite's. */
+static SQLRETURN with_access_sql(const char *name, SQLHSTMT stmt, SQLCHAR *sql, SQLINTEGER len) {
+    SQLRETURN (*f)(SQLHSTMT, SQLCHAR *, SQLINTEGER) = real(name);
     char *s = access_sql(sql, len);
     SQLRETURN r = f(stmt, (SQLCHAR *)s, SQL_NTS);
     free(s);
     return r;
 }
 
+SQLRETURN SQL_API SQLPrepare(SQLHSTMT stmt, SQLCHAR *sql, SQLINTEGER len) {
+    return with_access_sql("SQLPrepare", stmt, sql, len);
+}
+
 SQLRETURN SQL_API SQLExecDirect(SQLHSTMT stmt, SQLCHAR *sql, SQLINTEGER len) {
-    SQLRETURN (*f)(SQLHSTMT, SQLCHAR *, SQLINTEGER) = real("SQLExecDirect");
-    char *s = access_sql(sql, len);
-    SQLRETURN r = f(stmt, (SQLCHAR *)s, SQL_NTS);
-    free(s);
-    return r;
+    return with_access_sql("SQLExecDirect", stmt, sql, len);
 }
 
 SQLRETURN SQL_API SQLDriverConnect(SQLHDBC dbc, SQLHWND hwnd, SQLCHAR *in, SQLSMALLINT inlen, SQLCHAR *out,
