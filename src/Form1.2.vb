@@ -35,8 +35,8 @@ Public Partial Class Form1
         strPinGiftCard = "PGC"
         strPinAccessCard = "PAC"
         strPinCard512 = "P52"
-        strPinVuotoChipGrande = StrDup(2, Chr(255))
-        strPinVuotoChipPiccolo = StrDup(3, Chr(255))
+        strPinVuotoChipGrande = StrDup(2, ChrW(255))
+        strPinVuotoChipPiccolo = StrDup(3, ChrW(255))
 
         bkgPing = New BackgroundWorker
         AddHandler bkgPing.DoWork, AddressOf OnWork
@@ -84,7 +84,7 @@ Public Partial Class Form1
     Private Function ComprimiCampo(ByVal numero As Long, ByVal nbyte As Integer) As String
         Dim campo As String = ""
         For i As Integer = 1 To nbyte
-            campo = Chr(CInt(numero Mod 256)) + campo
+            campo = ChrW(CInt(numero Mod 256)) + campo
             numero \= 256
         Next
         Return campo
