@@ -1,9 +1,9 @@
 ' Stand-in for the browser engine (the assembly mono-webkit that Mono's WebBrowser loads when
-' MONO_BROWSER_ENGINE=webkit). It renders nothing. It loads each page (http with a GET: Mono's
-' WebBrowser hands on no POST data; local files, backslashes allowed; about:blank), gives the
-' document its URL, domain and text, and raises the load events. Mono's WebBrowser only has a
-' Document once the load has finished, so LoadFinished (DocumentCompleted) is raised before
-' LoadCommited (Navigated). A page that can't be loaded gives an error page under res://, as the
+' MONO_BROWSER_ENGINE=webkit). It renders nothing. It loads each page when asked, at once (http
+' with a GET: Mono's WebBrowser hands on no POST data; local files, backslashes allowed;
+' about:blank), gives the document its URL, domain and text, and raises the load events. Mono's
+' WebBrowser only has a Document once the load has finished, so LoadFinished (DocumentCompleted) is
+' raised before LoadCommited (Navigated). A page that can't be loaded gives an error page under res://, as the
 ' Windows engine does.
 ' Every navigation and every InvokeScript is printed on standard output. Standard input is the page
 ' console: a line window.external.NAME(arguments) calls NAME on the ObjectForScripting, on the
@@ -69,7 +69,7 @@ Namespace Mono.WebKit
             Return True
         End Function
 
-        Public Sub Go(url As String)
+        Private Sub Go(url As String)
             If url = "" Then url = "about:blank"
             Out("navigate: " + url)
             If control IsNot Nothing AndAlso control.Parent Is Nothing Then
@@ -200,7 +200,7 @@ Namespace Mono.WebKit
         ' The script's literals: "text" or 'text', numbers, true/false and {key: value, ...}.
         Private Shared ReadOnly Literal As New Regex("\s*(?:""(?<s>(?:[^""\\]|\\.)*)""|'(?<s>(?:[^'\\]|\\.)*)'|(?<n>-?\d+(?:\.\d+)?)|(?<b>true|false)|(?<o>\{)|(?<k>\w+)\s*:|(?<c>\})|,)")
 
-        Friend Shared Function PageArguments(text As String) As Object()
+        Private Shared Function PageArguments(text As String) As Object()
             Dim values As New List(Of Object)
             Dim pos As Integer = 0
             PageValues(text, pos, values, Nothing)
