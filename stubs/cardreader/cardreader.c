@@ -185,7 +185,7 @@ LONG SCardCancel(HANDLE_T ctx) {
 }
 
 LONG SCardListReaders(HANDLE_T ctx, const char *groups, char *readers, DWORD *len) {
-    static char buf[65536];
+    char buf[8192];
     int count, n = list_readers(buf, sizeof buf, &count);
     if (!count) return (LONG)SCARD_E_NO_READERS_AVAILABLE;
     if (readers) {
@@ -199,7 +199,7 @@ LONG SCardListReaders(HANDLE_T ctx, const char *groups, char *readers, DWORD *le
 /* The state that the reader (or, for \\?PNP?\Notification, the set of readers) is in now. */
 static DWORD state_of(READERSTATE *rs) {
     if (!strcmp(rs->szReader, "\\\\?PNP?\\Notification")) {
-        static char buf[65536];
+        char buf[8192];
         int count;
         list_readers(buf, sizeof buf, &count);
         return (DWORD)count << 16;
