@@ -20,8 +20,9 @@ Public Class OfflineDataTests
         Dim w As QuaroTia.Form1 = Window()
         w.initQuaroTiaSetup()
         archivi = w.configEyesCard.dbpath
+        ' an empty file is an empty database to the stand-in, which creates none
         For Each file As String In {"CloudOfflineDb.mdb", "archivio.mdb", "software2bsmart.mdb"}
-            IO.File.Delete(archivi + "\" + file)
+            IO.File.WriteAllBytes(archivi + "\" + file, {})
         Next
         Dim schema As String = IO.File.ReadAllText(Path.Combine(TestContext.CurrentContext.TestDirectory, "..", "..", "src", "CloudOfflineDb.sql"))
         For Each statement As String In schema.Split(";"c)
@@ -137,5 +138,15 @@ Public Class OfflineDataTests
         Dim from As Integer = Seen()
         Window().InnerDataSet("riga", "SELECT codice, nome FROM negozi")
         StringAssert.Contains("""codice"":""7"",""nome"":""Ottica Centro""", WaitFor("Ottica", from))
+    End Sub
+
+    <Test()>
+    Public Sub AMissingDatabaseIsLoggedAndNotMade()
+        Dim w As QuaroTia.Form1 = Window()
+        IO.File.Delete(archivi + "\software2bsmart.mdb")
+        Dim logged As Integer = w.Memo.TextLength
+        w.InnerDataSet("riga", "SELECT 1")
+        StringAssert.Contains("ReadSoftware2Bsmart : ", w.Memo.Text.Substring(logged))
+        Assert.IsFalse(IO.File.Exists(archivi + "\software2bsmart.mdb"))
     End Sub
 End Class

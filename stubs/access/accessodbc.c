@@ -1,9 +1,9 @@
 /*
  * Stand-in for the Access database engine: the ODBC driver "Microsoft Access Driver (*.mdb)" as a
  * thin layer over Debian's SQLite ODBC driver (libsqlite3odbc); the .mdb files here are SQLite files.
- * - SQLDriverConnect takes Dbq= as the database file (backslashes become slashes) and loads this same
- *   library into SQLite as an extension, which gives Access's Format(value, pattern) for dates and
- *   CDbl(value);
+ * - SQLDriverConnect takes Dbq= as the database file (backslashes become slashes; a missing file
+ *   is not created) and loads this same library into SQLite as an extension, which gives Access's
+ *   Format(value, pattern) for dates and CDbl(value);
  * - SQLPrepare and SQLExecDirect turn Access's text operator & into SQLite's ||.
  * Every other ODBC function is the SQLite driver's own (this library needs it, so the driver
  * manager finds them through it).
@@ -81,7 +81,7 @@ SQLRETURN SQL_API SQLDriverConnect(SQLHDBC dbc, SQLHWND hwnd, SQLCHAR *in, SQLSM
     for (p = dbq; *p; p++)
         if (*p == '\\') *p = '/';
     dladdr((void *)format_fn, &self);
-    snprintf(conn, sizeof conn, "Database=%s;LoadExt=%s;", dbq, self.dli_fname);
+    snprintf(conn, sizeof conn, "Database=%s;NoCreat=1;LoadExt=%s;", dbq, self.dli_fname);
     r = f(dbc, hwnd, (SQLCHAR *)conn, SQL_NTS, out, outmax, outlen, SQL_DRIVER_NOPROMPT);
     free(attrs);
     return r;
