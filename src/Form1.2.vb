@@ -35,18 +35,19 @@ Public Partial Class Form1
         strPinGiftCard = "PGC"
         strPinAccessCard = "PAC"
         strPinCard512 = "P52"
-        strPinVuotoChipGrande = StrDup(2, ChrW(255))
-        strPinVuotoChipPiccolo = StrDup(3, ChrW(255))
+        strPinVuotoChipGrande = StrDup(2, Chr(255))
+        strPinVuotoChipPiccolo = StrDup(3, Chr(255))
 
         bkgPing = New BackgroundWorker
         AddHandler bkgPing.DoWork, AddressOf OnWork
     End Sub
 
     ' ---------------------------------------------------------------- CAMPI DELLA CARD
-    ' The card text holds one character per card byte (0-255) and starts at card offset 1, so a
-    ' field at 1-based position p of the text is the card's byte p.
+    ' The card text holds one character per card byte (0-255, in code page 1252, as Chr and Asc make
+    ' and read them) and starts at card offset 1, so a field at 1-based position p of the text is the
+    ' card's byte p.
 
-    Private Shared ReadOnly CardEncoding As Encoding = Encoding.GetEncoding(28591)
+    Private Shared ReadOnly CardEncoding As Encoding = Encoding.GetEncoding(1252)
 
     Private Function LeggiDatiFromMemory(ByVal posizione As Integer, ByVal lunghezza As Integer, ByVal contenuto As String) As String
         Return Mid(contenuto, posizione, lunghezza)
@@ -84,7 +85,7 @@ Public Partial Class Form1
     Private Function ComprimiCampo(ByVal numero As Long, ByVal nbyte As Integer) As String
         Dim campo As String = ""
         For i As Integer = 1 To nbyte
-            campo = ChrW(CInt(numero Mod 256)) + campo
+            campo = Chr(CInt(numero Mod 256)) + campo
             numero \= 256
         Next
         Return campo
@@ -93,7 +94,7 @@ Public Partial Class Form1
     Private Function DeComprimiCampo(ByVal campo As String, ByVal nbyte As Integer) As Long
         Dim numero As Long = 0
         For Each c As Char In Strings.Left(campo, nbyte)
-            numero = numero * 256 + (AscW(c) And 255)
+            numero = numero * 256 + Asc(c)
         Next
         Return numero
     End Function

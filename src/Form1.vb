@@ -553,7 +553,7 @@ Public Class Form1
 
                     nuovoidutente = ComprimiCampo(CampoNumeroCodificato(SoftwareCard.mcProprietario, 1, 999999, 1), 3)
                     cgruppo = ComprimiCampo(CampoNumeroCodificato(SoftwareCard.mcGruppo, 1, 255, 1), 1)
-                    cidcard = String.Format("{0:000000}", idCard)
+                    cidcard = String.Format("{0:000000}", CDbl(idCard))
 
 
                     ContenutoCard = ScriviDatiToMemory(28, 1, cgruppo, ContenutoCard)
@@ -1408,7 +1408,7 @@ Public Class Form1
                                     "&idgruppo=" + cardIDCODV.ToString() + _
                                     "&idutente=" + cardFullFunctionalityV.ToString() + _
                                     "&idcard=" + ivirtuS.ToString() + _
-                                    "&contenuto=" + ContenutoCard
+                                    "&contenuto=" + System.Net.WebUtility.UrlEncode(ContenutoCard)
 
                         If (ModalitaOffLine) Then
                             If (SoftwareCard.mcIdLicenza = cardFullFunctionalityV) Then
@@ -1619,7 +1619,7 @@ Public Class Form1
 
             LogMessage("resettaGiftCard ", Color.Pink, True, True)
 
-            ContenutoCard = ScriviDatiToMemory(24, 2, "--", ContenutoCard)
+            ContenutoAccessCARD = ScriviDatiToMemory(24, 2, "--", ContenutoAccessCARD)
 
             Dim ivirtu As String
             Dim nvalore As String
@@ -1627,14 +1627,14 @@ Public Class Form1
             nvalore = String.Format("{0:000000}", 0)
             ivirtu = ComprimiCampo(CampoNumeroCodificato(SoftwareCard.mcProprietario, 1, 999999, 1), 3)
 
-            ContenutoCard = ScriviDatiToMemory(28, 6, nvalore, ContenutoCard)
+            ContenutoAccessCARD = ScriviDatiToMemory(28, 6, nvalore, ContenutoAccessCARD)
 
-            ContenutoCard = ScriviDatiToMemory(35, 3, ivirtu, ContenutoCard)
+            ContenutoAccessCARD = ScriviDatiToMemory(35, 3, ivirtu, ContenutoAccessCARD)
 
 
             If islogged = True Then
                 ConnectCard()
-                DoWriteCard(ContenutoCard, 255, strPinGiftCard)
+                DoWriteCard(ContenutoAccessCARD, 255, strPinGiftCard)
             End If
 
         Catch ex As Exception
@@ -1731,9 +1731,9 @@ Public Class Form1
                 ' bypasso byte di spaziatura in caso il pin sia quello di access card
                 If (strPinAccessCard = strPin) Then
 
-                    Dim contentaccess As String = data.Substring(40)
+                    Dim contentaccess As String = data.Substring(39)
 
-                    lReturn = MCardWriteMemory(hMCard, 0, 40, data, lLen - 40)
+                    lReturn = MCardWriteMemory(hMCard, 0, 40, contentaccess, lLen - 40)
 
                 Else
                     lReturn = MCardWriteMemory(hMCard, 0, 1, data, lLen)
@@ -2106,7 +2106,7 @@ Public Class Form1
             End While
             logmess = logmess + vbCrLf + "gruppo:" + SoftwareCard.mcGruppo + " mcProprietario:" + SoftwareCard.mcProprietario + " mcNegozio:" + SoftwareCard.mcNegozio + "-mcTipoSW:" + SoftwareCard.mcTipoSW + "-mcIdLicenza:" + SoftwareCard.mcIdLicenza + "-mcCliente:" + SoftwareCard.mcCliente + vbCrLf
 
-            Dim windowUrl As String = SERVER_URL + "check.php?cloudspace=" + EyescCloudSpace + "&action=checkaccesscard" + "&idutente=" + SoftwareCard.mcProprietario + "&idgruppo=" + SoftwareCard.mcGruppo + "&ragsoc=" + SoftwareCard.mcCliente + "&refreshToken=" + System.Guid.NewGuid.ToString()
+            Dim windowUrl As String = SERVER_URL + "check.php?cloudspace=" + EyescCloudSpace + "&action=checkaccesscard" + "&idutente=" + SoftwareCard.mcProprietario + "&idgruppo=" + SoftwareCard.mcGruppo + "&ragsoc=" + System.Net.WebUtility.UrlEncode(SoftwareCard.mcCliente) + "&refreshToken=" + System.Guid.NewGuid.ToString()
 
             LogMessage(windowUrl, Color.Black, True, False)
 
@@ -2193,6 +2193,7 @@ Public Class Form1
             If islogged Then
                 LogMessage(" PROVA DI SCRITTURA ACCESS CARD", Color.Black, True, False)
                 ConnectCard()
+                DoReadCard(255)
                 DoWriteCard(ContenutoAccessCARD, 255, strPinAccessCard)
                 LogMessage(" FINE _____ PROVA DI SCRITTURA ACCESS CARD", Color.Black, True, False)
             End If
@@ -2264,6 +2265,7 @@ Public Class Form1
             If islogged Then
                 LogMessage(" PROVA DI SCRITTURA ACCESS CARD", Color.Black, True, False)
                 ConnectCard()
+                DoReadCard(255)
                 DoWriteCard(ContenutoAccessCARD, 255, strPinAccessCard)
                 LogMessage(" FINE _____ PROVA DI SCRITTURA ACCESS CARD", Color.Black, True, False)
             End If

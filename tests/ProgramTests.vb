@@ -238,10 +238,12 @@ Public Class CardTests
         WaitFor("script: jsInitEyesCard()", from)
 
         from = Seen()
-        w.initEyesCard(123, 50)
+        w.initEyesCard(123, 35) ' 35 points: the byte "#" in the card's content
         Dim page As String = WaitFor("check_card.php", from)
         StringAssert.Contains("tipocard=eyes&idgruppo=3&idutente=7&idcard=000123", page)
         Dim memory As String = CardMemory(Reader)
+        Dim contenuto As String = Text.RegularExpressions.Regex.Match(page, "&contenuto=([^&#\s]*)").Groups(1).Value
+        Assert.AreEqual(memory.Substring(1, 1020), Net.WebUtility.UrlDecode(contenuto))
         Assert.AreEqual("FC", memory.Substring(24, 2))
         Assert.AreEqual(New String(ChrW(3), 1), memory.Substring(28, 1))
         Assert.AreEqual(New String(ChrW(0), 2) + ChrW(7), memory.Substring(29, 3))
@@ -285,6 +287,10 @@ Public Class CardTests
         Window().updateCard("123", 80)
         WaitFor("check_card.php", from)
         Assert.AreEqual("000080", CardMemory(Reader).Substring(50, 6))
+        Window().AttivaRicreaCard()
+        Window().updateCard("4567", 90)
+        Assert.AreEqual("004567", CardMemory(Reader).Substring(32, 6))
+        Assert.AreEqual("000090", CardMemory(Reader).Substring(50, 6))
     End Sub
 
     ' Jobs 8 and 9: a gift card is initialised, then another owner may not write it.
@@ -311,25 +317,56 @@ Public Class CardTests
         Dim w As QuaroTia.Form1 = Window()
         InsertCard(Reader, 6, "FFFFFF")
         WaitUntil(Function() w.Memo.Text.EndsWith("available" + vbLf) OrElse w.Memo.Text.EndsWith("available" + vbCrLf), "the card read")
-        w.CreaAccessCard("42", "Ottica Rossi", "3")
+        w.CreaAccessCard("42", "Rossi & Figli", "3")
         Dim card As String = File.ReadAllText(Path.Combine(Cards, Reader + ".card"))
         RemoveCard(Reader)
         Pause(1)
         Dim from As Integer = Seen()
         File.WriteAllText(Path.Combine(Cards, Reader + ".card"), card)
-        StringAssert.Contains("action=checkaccesscard&idutente=42&idgruppo=3&ragsoc=Ottica Rossi", WaitFor("check.php", from))
+        StringAssert.Contains("action=checkaccesscard&idutente=42&idgruppo=3&ragsoc=Rossi+%26+Figli+", WaitFor("check.php", from))
         Assert.AreEqual("42", w.SoftwareCard.mcIdLicenza)
         Assert.IsTrue(w.SoftwareCard.msPermessi(0).Punti)
     End Sub
 
-    ' Job 12.
+    ' Job 12, with PIN bytes 80-9F (which code page 1252 holds elsewhere than Latin-1).
     <Test()>
     Public Sub CambiaPinChangesTheCardsPin()
         Dim w As QuaroTia.Form1 = Window()
-        InsertCard(Reader, 6, "FFFFFF")
+        InsertCard(Reader, 6, "504743")
         Pause(1)
-        w.CambiaPin("FFFFFF", "1234AB")
-        StringAssert.Contains("PIN=1234AB", File.ReadAllText(Path.Combine(Cards, Reader + ".card")))
+        w.CambiaPin("504743", "80A0FF")
+        StringAssert.Contains("PIN=80A0FF", File.ReadAllText(Path.Combine(Cards, Reader + ".card")))
+        w.CambiaPin("80A0FF", "9C41E9")
+        StringAssert.Contains("PIN=9C41E9", File.ReadAllText(Path.Combine(Cards, Reader + ".card")))
+    End Sub
+
+    ' Jobs 13 and 11, logged in: the gift card's reset keeps its id; then made an access card, it
+    ' reads as one once out of the session.
+    <Test()>
+    Public Sub AResetGiftCardMadeAnAccessCardWhileLoggedInIsReadAsOne()
+        LogIn("7")
+        Dim from As Integer = Seen()
+        InsertCard(Reader, 6, "504743") ' strPinGiftCard, "PGC"
+        WaitFor("script: jsInitGiftCard()", from)
+        Window().initGiftCard(900, 100)
+        WaitFor("check_card.php", from)
+        Window().resettaGiftCard()
+        Dim memory As String = CardMemory(Reader)
+        Assert.AreEqual("--", memory.Substring(24, 2))
+        Assert.AreEqual("000000", memory.Substring(28, 6))
+        Assert.AreEqual(New String(ChrW(0), 2) + ChrW(7) + "000900", memory.Substring(35, 9))
+        Assert.AreEqual("C1", memory.Substring(45, 2))
+
+        Window().CreaAccessCardFromGiftCard("43", "Ottica Verdi", "5")
+        Dim card As String = File.ReadAllText(Path.Combine(Cards, Reader + ".card"))
+        RemoveCard(Reader)
+        Pause(1)
+        Window().InitLoginPage()
+        from = Seen()
+        File.WriteAllText(Path.Combine(Cards, Reader + ".card"), card)
+        StringAssert.Contains("action=checkaccesscard&idutente=43&idgruppo=5&ragsoc=Ottica+Verdi", WaitFor("check.php", from))
+        Window().getIdLicenza("cb")
+        WaitFor("script: cb(""43"")", from)
     End Sub
 
     ' Jobs 13 and 14: the reset writes the header; SetCardIdUtente rewrites the owner.
