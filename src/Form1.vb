@@ -703,6 +703,8 @@ Public Class Form1
     End Sub
 
     Public Function SetModalitaOffline(ByVal modal As Boolean)
+        ' from the 5-second check's worker: on the window's thread, before the caller goes on
+        If InvokeRequired Then Return Invoke(New Func(Of Boolean, Object)(AddressOf SetModalitaOffline), modal)
         Try
 
             If modal = False Then
@@ -2360,7 +2362,7 @@ Public Class Form1
 
                 LogMessage(Me.WebBrowser1.Document.Domain.ToString + " " + resp.ToString, Color.Black, True, False)
 
-                If ((Me.WebBrowser1.Document.Domain.ToString = SERVER_CLOUD_DOMAIN) And (resp = False)) AndAlso (ModalitaOffLine = False) Then
+                If ((Me.WebBrowser1.Document.Domain.ToString = New Uri(SERVER_CLOUD_DOMAIN).Host) And (resp = False)) AndAlso (ModalitaOffLine = False) Then
                     primocheck = False
                     SetModalitaOffline(True)
                     Me.WebBrowser1.Navigate(SERVER_URL + "serveroffline.html")
@@ -2409,6 +2411,12 @@ Public Class Form1
 
     ' SCRIVE NEL PANNELLO DI LOG E INVIA GLI ERRORI AL SERVER
     Public Sub LogMessage(ByVal Msg As String, ByVal FontColor As Color, ByVal LineBreak As Boolean, ByVal Bold As Boolean)
+
+        ' from another thread (the 5-second check, the offline update): on the window's thread
+        If InvokeRequired Then
+            BeginInvoke(New SetTextCallback(AddressOf LogMessage), Msg, FontColor, LineBreak, Bold)
+            Exit Sub
+        End If
 
         Try
             Control.CheckForIllegalCrossThreadCalls = False

@@ -35,7 +35,7 @@ Public Module Program
         If shown IsNot Nothing Then shown.Close()
     End Sub
 
-    ' A portal that answers every page with the mark of the portal's pages.
+    ' A portal that answers every page but app-check.htm with the mark of the portal's pages.
     Public Sub StartPortal()
         portal = New Net.HttpListener()
         portal.Prefixes.Add("http://127.0.0.1:" + PortalPort.ToString() + "/")
@@ -54,6 +54,7 @@ Public Module Program
             listener.BeginGetContext(AddressOf Answer, listener)
             Dim page As String = "<div class=""mycontainer"">OK</div>"
             If context.Request.Url.AbsolutePath = "/webservice.php" Then page = PortalUpdates
+            If context.Request.Url.AbsolutePath = "/app-check.htm" Then page = "OK"
             Dim body As Byte() = Text.Encoding.UTF8.GetBytes(page)
             context.Response.OutputStream.Write(body, 0, body.Length)
             context.Response.Close()
@@ -193,6 +194,17 @@ Public Class ConnectionTests
         StringAssert.Contains("navigate: http://127.0.0.1:" + PortalPort.ToString() + "/start.php", WaitFor("start.php", from, 15))
         WaitUntil(Function() w.ToolStripConnectionStatus.Text = "Pronto", "the online state")
     End Sub
+
+    ' Job 3: a page of the portal's host without the mark of its pages switches offline.
+    <Test()>
+    Public Sub APortalPageWithoutTheMarkSwitchesOffline()
+        Dim w As QuaroTia.Form1 = Window()
+        Dim from As Integer = Seen()
+        w.browserNavigate("http://127.0.0.1:" + PortalPort.ToString() + "/app-check.htm")
+        WaitFor("serveroffline.html", from)
+        Assert.AreEqual("No Connection Available", w.ToolStripConnectionStatus.Text)
+        WaitUntil(Function() w.ToolStripConnectionStatus.Text = "Pronto", "the online state", 15)
+    End Sub
 End Class
 
 <TestFixture()>
@@ -293,19 +305,24 @@ Public Class CardTests
         Assert.AreEqual("000090", CardMemory(Reader).Substring(50, 6))
     End Sub
 
-    ' Jobs 8 and 9: a gift card is initialised, then another owner may not write it.
-    <Test()>
-    Public Sub AGiftCardIsInitialisedAndAnotherOwnerMayNotWriteIt()
+    ' A gift card initialised by the program for owner 7, card 000900 of 100; what the page got.
+    Private Function InitialisedGiftCard() As String
         LogIn("7")
         Dim from As Integer = Seen()
         InsertCard(Reader, 6, "504743") ' strPinGiftCard, "PGC"
         WaitFor("script: jsInitGiftCard()", from)
         Window().initGiftCard(900, 100)
-        StringAssert.Contains("tipocard=gift&idutente=7&idcard=000900", WaitFor("check_card.php", from))
+        Return WaitFor("check_card.php", from)
+    End Function
+
+    ' Jobs 8 and 9: a gift card is initialised, then another owner may not write it.
+    <Test()>
+    Public Sub AGiftCardIsInitialisedAndAnotherOwnerMayNotWriteIt()
+        StringAssert.Contains("tipocard=gift&idutente=7&idcard=000900", InitialisedGiftCard())
         Assert.AreEqual("GiFt", CardMemory(Reader).Substring(24, 4))
 
         LogIn("8")
-        from = Seen()
+        Dim from As Integer = Seen()
         Window().updateGiftCard("000900", 80)
         WaitFor("script: showAlert(""Non hai i permessi per scrivere sulla card inserita."")", from)
         Assert.AreEqual("000100", CardMemory(Reader).Substring(28, 6))
@@ -344,12 +361,7 @@ Public Class CardTests
     ' reads as one once out of the session.
     <Test()>
     Public Sub AResetGiftCardMadeAnAccessCardWhileLoggedInIsReadAsOne()
-        LogIn("7")
-        Dim from As Integer = Seen()
-        InsertCard(Reader, 6, "504743") ' strPinGiftCard, "PGC"
-        WaitFor("script: jsInitGiftCard()", from)
-        Window().initGiftCard(900, 100)
-        WaitFor("check_card.php", from)
+        InitialisedGiftCard()
         Window().resettaGiftCard()
         Dim memory As String = CardMemory(Reader)
         Assert.AreEqual("--", memory.Substring(24, 2))
@@ -362,7 +374,7 @@ Public Class CardTests
         RemoveCard(Reader)
         Pause(1)
         Window().InitLoginPage()
-        from = Seen()
+        Dim from As Integer = Seen()
         File.WriteAllText(Path.Combine(Cards, Reader + ".card"), card)
         StringAssert.Contains("action=checkaccesscard&idutente=43&idgruppo=5&ragsoc=Ottica+Verdi", WaitFor("check.php", from))
         Window().getIdLicenza("cb")

@@ -1,4 +1,6 @@
 // What the offline pages share: the functions that QuaroTia calls on them.
+// The database folder, set up (when the program started offline) before the page reads the databases.
+window.external.initQuaroTiaSetup();
 function showAlert(msg) { alert(msg); }
 function ErrorAlert(msg) { alert(msg); }
 function BackToHome() { location.href = "start.html"; }

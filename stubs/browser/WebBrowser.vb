@@ -1,10 +1,11 @@
 ' Stand-in for the browser engine (the assembly mono-webkit that Mono's WebBrowser loads when
-' MONO_BROWSER_ENGINE=webkit). It renders nothing. It loads each page when asked, at once (http
-' with a GET: Mono's WebBrowser hands on no POST data; local files, backslashes allowed;
-' about:blank), gives the document its URL, domain and text, and raises the load events. Mono's
-' WebBrowser only has a Document once the load has finished, so LoadFinished (DocumentCompleted) is
-' raised before LoadCommited (Navigated). A page that can't be loaded gives an error page under res://, as the
-' Windows engine does.
+' MONO_BROWSER_ENGINE=webkit). It renders nothing. It loads each page when asked, at once (asked
+' from another thread, on the control's thread; http with a GET: Mono's WebBrowser hands on no POST
+' data; local files, backslashes allowed; about:blank), loads it again on Reload, gives the document
+' its URL, domain and text, and raises the load events. Mono's WebBrowser only has a Document once
+' the load has finished, so LoadFinished (DocumentCompleted) is raised before LoadCommited
+' (Navigated). A page that can't be loaded gives an error page under res://, as the Windows engine
+' does.
 ' Every navigation and every InvokeScript is printed on standard output. Standard input is the page
 ' console: a line window.external.NAME(arguments) calls NAME on the ObjectForScripting, on the
 ' window's thread, by late binding, and prints what it returns or throws.
@@ -18,6 +19,7 @@ Namespace Mono.WebKit
         Private control As System.Windows.Forms.WebBrowser
         Private pageUrl As String = "about:blank"
         Private pageText As String = ""
+        Private navigations As Integer
 
         Private ReadOnly handlers As New Dictionary(Of String, [Delegate])
 
@@ -72,9 +74,12 @@ Namespace Mono.WebKit
         Private Sub Go(url As String)
             If url = "" Then url = "about:blank"
             Out("navigate: " + url)
-            If control IsNot Nothing AndAlso control.Parent Is Nothing Then
-                ' a control still being made (its designer sets Url): the load waits for the window
-                control.BeginInvoke(New Action(Sub() LoadPage(url)))
+            Dim navigation As Integer = Threading.Interlocked.Increment(navigations)
+            If control IsNot Nothing AndAlso (control.Parent Is Nothing OrElse control.InvokeRequired) Then
+                ' a control still being made (its designer sets Url): the load waits for the window;
+                ' asked from another thread: on the control's thread, as the Windows engine (a COM
+                ' object of the window's thread) does. Either is dropped when a later navigation came.
+                control.BeginInvoke(New Action(Sub() If navigation = navigations Then LoadPage(url)))
             Else
                 ' at once, as Mono's WebBrowser has no Document from Navigate until the load has finished
                 LoadPage(url)
@@ -99,21 +104,11 @@ Namespace Mono.WebKit
                 text = "<html><body>Impossibile visualizzare la pagina</body></html>"
                 url = "res://ieframe.dll/navcancl.htm#" + url
             End Try
-            Raise(Sub()
-                      RaiseEngineEvent("LoadStarted", New Global.Mono.WebBrowser.LoadStartedEventArgs(url, ""))
-                      pageUrl = url
-                      pageText = text
-                      RaiseEngineEvent("LoadFinished", New Global.Mono.WebBrowser.LoadFinishedEventArgs(url))
-                      RaiseEngineEvent("LoadCommited", New Global.Mono.WebBrowser.LoadCommitedEventArgs(url))
-                  End Sub)
-        End Sub
-
-        Private Sub Raise(action As Action)
-            If control IsNot Nothing AndAlso control.InvokeRequired Then
-                control.Invoke(action)
-            Else
-                action()
-            End If
+            RaiseEngineEvent("LoadStarted", New Global.Mono.WebBrowser.LoadStartedEventArgs(url, ""))
+            pageUrl = url
+            pageText = text
+            RaiseEngineEvent("LoadFinished", New Global.Mono.WebBrowser.LoadFinishedEventArgs(url))
+            RaiseEngineEvent("LoadCommited", New Global.Mono.WebBrowser.LoadCommitedEventArgs(url))
         End Sub
 
         Private Shared Sub Out(line As String)
@@ -144,6 +139,10 @@ Namespace Mono.WebKit
                     Out("script: " + CStr(args(0)))
                 Case "Go"
                     If TypeOf args(0) Is String Then Go(CStr(args(0)))
+                Case "Reload"
+                    ' Mono's WebBrowser.Refresh (as when a message box closes) drops the document
+                    ' until the page has loaded again; an error page reloads the page it stands for
+                    Go(Regex.Replace(pageUrl, "^res://[^#]*#", ""))
                 Case "InvokeScript"
                     Out("script: " + Regex.Replace(CStr(args(0)), "^eval \('(.*)'\);$", "$1"))
                 Case "get_Url"
