@@ -195,15 +195,19 @@ Public Class ConnectionTests
         WaitUntil(Function() w.ToolStripConnectionStatus.Text = "Pronto", "the online state")
     End Sub
 
-    ' Job 3: a page of the portal's host without the mark of its pages switches offline.
+    ' Job 3: a page that can't be loaded, or a page of the portal's host without the mark of its
+    ' pages, switches offline; the next check brings the portal back.
     <Test()>
-    Public Sub APortalPageWithoutTheMarkSwitchesOffline()
+    Public Sub APageThatCantBeLoadedOrWithoutTheMarkSwitchesOfflineAndBackOnline()
         Dim w As QuaroTia.Form1 = Window()
-        Dim from As Integer = Seen()
-        w.browserNavigate("http://127.0.0.1:" + PortalPort.ToString() + "/app-check.htm")
-        WaitFor("serveroffline.html", from)
-        Assert.AreEqual("No Connection Available", w.ToolStripConnectionStatus.Text)
-        WaitUntil(Function() w.ToolStripConnectionStatus.Text = "Pronto", "the online state", 15)
+        For Each page As String In {"http://127.0.0.1:9/nessuna.php", "http://127.0.0.1:" + PortalPort.ToString() + "/app-check.htm"}
+            Dim from As Integer = Seen()
+            w.browserNavigate(page)
+            WaitFor("serveroffline.html", from)
+            Assert.AreEqual("No Connection Available", w.ToolStripConnectionStatus.Text)
+            WaitFor("start.php", Output.ToString().IndexOf("serveroffline.html", from), 15)
+            WaitUntil(Function() w.ToolStripConnectionStatus.Text = "Pronto", "the online state")
+        Next
     End Sub
 End Class
 

@@ -1,11 +1,12 @@
 ' Stand-in for the browser engine (the assembly mono-webkit that Mono's WebBrowser loads when
 ' MONO_BROWSER_ENGINE=webkit). It renders nothing. It loads each page when asked, at once (asked
-' from another thread, on the control's thread; http with a GET: Mono's WebBrowser hands on no POST
-' data; local files, backslashes allowed; about:blank), loads it again on Reload, gives the document
-' its URL, domain and text, and raises the load events. Mono's WebBrowser only has a Document once
-' the load has finished, so LoadFinished (DocumentCompleted) is raised before LoadCommited
-' (Navigated). A page that can't be loaded gives an error page under res://, as the Windows engine
-' does.
+' from another thread, on the control's thread; http with a GET, fetched while the window's thread
+' goes on with its messages: Mono's WebBrowser hands on no POST data; local files, backslashes
+' allowed; about:blank; a load that a later one overtook is dropped), loads it again on Reload,
+' gives the document its URL, domain and text, and raises the load events. Mono's WebBrowser only
+' has a Document once the load has finished, so LoadFinished (DocumentCompleted) is raised before
+' LoadCommited (Navigated). A page that can't be loaded gives an error page under res://, as the
+' Windows engine does.
 ' Every navigation and every InvokeScript is printed on standard output. Standard input is the page
 ' console: a line window.external.NAME(arguments) calls NAME on the ObjectForScripting, on the
 ' window's thread, by late binding, and prints what it returns or throws.
@@ -79,14 +80,14 @@ Namespace Mono.WebKit
                 ' a control still being made (its designer sets Url): the load waits for the window;
                 ' asked from another thread: on the control's thread, as the Windows engine (a COM
                 ' object of the window's thread) does. Either is dropped when a later navigation came.
-                control.BeginInvoke(New Action(Sub() If navigation = navigations Then LoadPage(url)))
+                control.BeginInvoke(New Action(Sub() If navigation = navigations Then LoadPage(url, navigation)))
             Else
                 ' at once, as Mono's WebBrowser has no Document from Navigate until the load has finished
-                LoadPage(url)
+                LoadPage(url, navigation)
             End If
         End Sub
 
-        Private Sub LoadPage(url As String)
+        Private Sub LoadPage(url As String, navigation As Integer)
             Dim text As String
             Try
                 Dim uri As New Uri(url)
@@ -95,15 +96,26 @@ Namespace Mono.WebKit
                 ElseIf uri.Scheme = "about" Then
                     text = ""
                 Else
-                    Using client As New Net.WebClient()
-                        text = client.DownloadString(uri)
-                    End Using
+                    ' fetched off the window's thread, which goes on with its messages meanwhile, as
+                    ' with the Windows engine
+                    Dim fetch As Threading.Tasks.Task(Of String) = Threading.Tasks.Task.Run(Function()
+                                                                                                Using client As New Net.WebClient()
+                                                                                                    Return client.DownloadString(uri)
+                                                                                                End Using
+                                                                                            End Function)
+                    Do Until fetch.IsCompleted
+                        System.Windows.Forms.Application.DoEvents()
+                        Threading.Thread.Sleep(5)
+                    Loop
+                    text = fetch.GetAwaiter().GetResult()
                 End If
             Catch ex As Exception
                 Out("load failed: " + url + " (" + ex.Message + ")")
                 text = "<html><body>Impossibile visualizzare la pagina</body></html>"
                 url = "res://ieframe.dll/navcancl.htm#" + url
             End Try
+            ' a later navigation came while it was fetched
+            If navigation <> navigations Then Return
             RaiseEngineEvent("LoadStarted", New Global.Mono.WebBrowser.LoadStartedEventArgs(url, ""))
             pageUrl = url
             pageText = text
