@@ -491,10 +491,13 @@ Public Class StartTests
                                                            End SyncLock
                                                        End Function
                 WaitUntil(Function() seen("/login.php?cloudspace="), "the login page", 20)
-                Pause(1)
-                program.StandardInput.WriteLine("window.external.initIsLogged(""42"")")
-                program.StandardInput.WriteLine("window.external.getIdLicenza(""cb"")")
-                WaitUntil(Function() seen("script: cb(""42"")"), "the page's callback")
+                ' the page calls once it has loaded, which may wait for the window to be drawn
+                WaitUntil(Function()
+                              program.StandardInput.WriteLine("window.external.initIsLogged(""42"")")
+                              program.StandardInput.WriteLine("window.external.getIdLicenza(""cb"")")
+                              Pause(1)
+                              Return seen("script: cb(""42"")")
+                          End Function, "the page's callback", 20)
                 program.StandardInput.WriteLine("window.external.closeProgram()")
                 Assert.IsTrue(program.WaitForExit(10000), "the program still runs")
             Catch ex As AssertionException

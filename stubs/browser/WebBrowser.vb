@@ -3,9 +3,9 @@
 ' from another thread, on the control's thread; http with a GET, fetched while the window's thread
 ' goes on with its messages: Mono's WebBrowser hands on no POST data; local files, backslashes
 ' allowed; about:blank; a load that a later one overtook is dropped), loads it again on Reload,
-' gives the document its URL, domain and text, and raises the load events. Mono's WebBrowser only
-' has a Document once the load has finished, so LoadFinished (DocumentCompleted) is raised before
-' LoadCommited (Navigated). A page that can't be loaded gives an error page under res://, as the
+' gives the document its URL, domain and text, and raises the load events: LoadStarted (Navigating)
+' before the fetch; Mono's WebBrowser only has a Document once the load has finished, so
+' LoadFinished (DocumentCompleted) is raised before LoadCommited (Navigated). A page that can't be loaded gives an error page under res://, as the
 ' Windows engine does.
 ' Every navigation and every InvokeScript is printed on standard output. Standard input is the page
 ' console: a line window.external.NAME(arguments) calls NAME on the ObjectForScripting, on the
@@ -88,6 +88,8 @@ Namespace Mono.WebKit
         End Sub
 
         Private Sub LoadPage(url As String, navigation As Integer)
+            ' (Navigating) before the page is fetched, as with the Windows engine
+            RaiseEngineEvent("LoadStarted", New Global.Mono.WebBrowser.LoadStartedEventArgs(url, ""))
             Dim text As String
             Try
                 Dim uri As New Uri(url)
@@ -96,18 +98,16 @@ Namespace Mono.WebKit
                 ElseIf uri.Scheme = "about" Then
                     text = ""
                 Else
-                    ' fetched off the window's thread, which goes on with its messages meanwhile, as
-                    ' with the Windows engine
-                    Dim fetch As Threading.Tasks.Task(Of String) = Threading.Tasks.Task.Run(Function()
-                                                                                                Using client As New Net.WebClient()
-                                                                                                    Return client.DownloadString(uri)
-                                                                                                End Using
-                                                                                            End Function)
-                    Do Until fetch.IsCompleted
-                        System.Windows.Forms.Application.DoEvents()
-                        Threading.Thread.Sleep(5)
-                    Loop
-                    text = fetch.GetAwaiter().GetResult()
+                    ' fetched while the window's thread goes on with its messages, as with the
+                    ' Windows engine
+                    Using client As New Net.WebClient()
+                        Dim fetch As Threading.Tasks.Task(Of String) = client.DownloadStringTaskAsync(uri)
+                        Do
+                            Threading.Thread.Sleep(5)
+                            System.Windows.Forms.Application.DoEvents()
+                        Loop Until fetch.IsCompleted
+                        text = fetch.GetAwaiter().GetResult()
+                    End Using
                 End If
             Catch ex As Exception
                 Out("load failed: " + url + " (" + ex.Message + ")")
@@ -116,7 +116,6 @@ Namespace Mono.WebKit
             End Try
             ' a later navigation came while it was fetched
             If navigation <> navigations Then Return
-            RaiseEngineEvent("LoadStarted", New Global.Mono.WebBrowser.LoadStartedEventArgs(url, ""))
             pageUrl = url
             pageText = text
             RaiseEngineEvent("LoadFinished", New Global.Mono.WebBrowser.LoadFinishedEventArgs(url))
