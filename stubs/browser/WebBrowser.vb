@@ -5,8 +5,8 @@
 ' allowed; about:blank; a load that a later one overtook is dropped), loads it again on Reload,
 ' gives the document its URL, domain and text, and raises the load events: LoadStarted (Navigating)
 ' before the fetch; Mono's WebBrowser only has a Document once the load has finished, so
-' LoadFinished (DocumentCompleted) is raised before LoadCommited (Navigated). A page that can't be loaded gives an error page under res://, as the
-' Windows engine does.
+' LoadFinished (DocumentCompleted) is raised before LoadCommited (Navigated). A page that can't be
+' loaded gives an error page under res://, as the Windows engine does.
 ' Every navigation and every InvokeScript is printed on standard output. Standard input is the page
 ' console: a line window.external.NAME(arguments) calls NAME on the ObjectForScripting, on the
 ' window's thread, by late binding, and prints what it returns or throws.
@@ -88,7 +88,7 @@ Namespace Mono.WebKit
         End Sub
 
         Private Sub LoadPage(url As String, navigation As Integer)
-            ' (Navigating) before the page is fetched, as with the Windows engine
+            ' Navigating before the page is fetched, as with the Windows engine
             RaiseEngineEvent("LoadStarted", New Global.Mono.WebBrowser.LoadStartedEventArgs(url, ""))
             Dim text As String
             Try
