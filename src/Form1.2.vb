@@ -181,7 +181,7 @@ Public Partial Class functions
             Form1.LogMessage(Regex.Replace(odbc_connString, "Pwd=[^;]*", "Pwd=***"), Color.Black, True, False)
 
             'Query per pazienti
-            odbc_cmdString = "SELECT *, format([datanascita], 'yyyy-MM-dd') as dataformattata from welrevia where nome<>'' order by CDbl(idcard)"
+            odbc_cmdString = "SELECT *, format([datanascita], 'yyyy-MM-dd') as dataformattata from welrevia where nome<>'' and Trim(idcard)<>'' order by CDbl(idcard)"
             odbc_colonne = 5
 
             ' create objects for database access
@@ -247,6 +247,7 @@ Public Partial Class functions
 
                 Catch ex As Exception
                     Form1.LogMessage("ReadDatabase connection error : " + ex.Message.ToString(), Color.Red, True, False)
+                    Form1.WebBrowser1.Document.InvokeScript("ErrorAlert", New Object() {ex.Message.ToString()})
                 End Try
             End Using
 

@@ -144,6 +144,7 @@ Public Class Form1
             ' CONTROLLO SE ESISTE IL NOME DELLO SPAZIO
             EyescCloudSpace = functions.ReadConfigFile("[SPACE-NAME]", Application.StartupPath + "\setup\config.txt")
             If (EyescCloudSpace = "") Then
+                EyescCloudSpace = "NOBRAND"
                 functions.WriteConfigFile("[SPACE-NAME]", "NOBRAND", Application.StartupPath + "\setup\config.txt")
             End If
 
@@ -214,8 +215,8 @@ Public Class Form1
 
             LogMessage("GetFromOfflineDB", Color.Pink, True, True)
 
-            ' preparo il database
-            Dim OdbcConn As String = "Driver={Microsoft Access Driver (*.mdb)};Dbq=" + configEyesCard.dbpath + "\CloudOfflineDb.mdb;Uid=Admin;Pwd=" + DBOfflinePwd + ";"
+            ' preparo il database, in sola lettura: la pagina legge e non cambia i dati
+            Dim OdbcConn As String = "Driver={Microsoft Access Driver (*.mdb)};Dbq=" + configEyesCard.dbpath + "\CloudOfflineDb.mdb;Uid=Admin;Pwd=" + DBOfflinePwd + ";ReadOnly=1;"
 
             LogMessage("GetFromOfflineDB : sql > " + query, Color.Black, True, False)
 
@@ -433,7 +434,8 @@ Public Class Form1
 
     Public Sub openDefaultWebBrowser(ByVal page As String)
         LogMessage("openDefaultWebBrowser : " + page, Color.Pink, True, True)
-        Process.Start(page)
+        ' only a web page, not a file or a program the shell would start
+        If page.StartsWith("http://", StringComparison.OrdinalIgnoreCase) Or page.StartsWith("https://", StringComparison.OrdinalIgnoreCase) Then Process.Start(page)
     End Sub
 
     Public Sub initMustPay(ByVal val As Boolean)
@@ -669,6 +671,12 @@ Public Class Form1
 
     ' SERVE A GESTIRE IL CAMBIO DI CONNESSIONE 
     Private Sub CallbackNetworkChange(ByVal sender As Object, ByVal e As NetworkAvailabilityEventArgs)
+        ' NetworkChange raises it on another thread: the status bar and the browser on the window's thread
+        If InvokeRequired Then
+            BeginInvoke(New NetworkAvailabilityChangedEventHandler(AddressOf CallbackNetworkChange), sender, e)
+            Exit Sub
+        End If
+
         Try
 
             LogMessage("CallbackNetworkChange ", Color.Pink, True, True)
@@ -2472,19 +2480,19 @@ Public Class Form1
             If test() Then
                 If ModalitaOffLine Then
                     SetModalitaOffline(False)
-                    WebBrowser1.Navigate(SERVER_URL + "start.php")
+                    Invoke(New MethodInvoker(Sub() WebBrowser1.Navigate(SERVER_URL + "start.php")))
                 End If
                 SetModalitaOffline(False)
             Else
                 If Not ModalitaOffLine Then
                     SetModalitaOffline(True)
-                    WebBrowser1.Navigate(SERVER_URL + "serveroffline.html")
+                    Invoke(New MethodInvoker(Sub() WebBrowser1.Navigate(SERVER_URL + "serveroffline.html")))
                     LogMessage(SERVER_URL + "serveroffline.html", Color.Black, True, False)
                 End If
 
                 If primocheck And Not ModalitaOffLine Then
                     SetModalitaOffline(True)
-                    WebBrowser1.Navigate(SERVER_URL + "serveroffline.html")
+                    Invoke(New MethodInvoker(Sub() WebBrowser1.Navigate(SERVER_URL + "serveroffline.html")))
                     LogMessage(SERVER_URL + "serveroffline.html", Color.Black, True, False)
                     primocheck = False
                 End If
@@ -2505,6 +2513,7 @@ Public Class Form1
             Dim response As System.Net.WebResponse = request.GetResponse()
             sr = New StreamReader(response.GetResponseStream())
             risposta = sr.ReadToEnd()
+            response.Close()
             Return True
         Catch ex As Exception
             Return False

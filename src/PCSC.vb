@@ -384,8 +384,8 @@ Public Class PCSC
         ' Attribute #
         Public Const SCARD_ATTR_VENDOR_NAME As Int32 = SCARD_CLASS_VENDOR_INFO Or &H100
         Public Const SCARD_ATTR_VENDOR_IFD_TYPE As Int32 = SCARD_CLASS_VENDOR_INFO Or &H101
-        Public Const SCARD_ATTR_VENDOR_IFD_VERSION As Int32 = SCARD_CLASS_VENDOR_INFO Or &H103
-        Public Const SCARD_ATTR_VENDOR_IFD_SERIAL_NO As Int32 = SCARD_CLASS_VENDOR_INFO Or &H104
+        Public Const SCARD_ATTR_VENDOR_IFD_VERSION As Int32 = SCARD_CLASS_VENDOR_INFO Or &H102
+        Public Const SCARD_ATTR_VENDOR_IFD_SERIAL_NO As Int32 = SCARD_CLASS_VENDOR_INFO Or &H103
         Public Const SCARD_ATTR_CHANNEL_ID As Int32 = SCARD_CLASS_COMMUNICATIONS Or &H110
         Public Const SCARD_ATTR_PROTOCOL_TYPES As Int32 = SCARD_CLASS_PROTOCOL Or &H120
         Public Const SCARD_ATTR_DEFAULT_CLK As Int32 = SCARD_CLASS_PROTOCOL Or &H121
@@ -568,7 +568,7 @@ Public Class PCSC
                 Case SCARD_E_NO_SUCH_CERTIFICATE
                     Return "SCARD_E_NO_SUCH_CERTIFICATE"
                 Case SCARD_E_NOT_READY
-                    Return "SCARD_E_NOT_READY "
+                    Return "SCARD_E_NOT_READY"
                 Case SCARD_E_NOT_TRANSACTED
                     Return "SCARD_E_NOT_TRANSACTED"
                 Case SCARD_E_PCI_TOO_SMALL

@@ -81,7 +81,7 @@ Public Class TReaderObject
     End Sub
 
     Private Sub DecodeATR(ByVal ATR() As Byte)
-        ' Formats every byte of rgbATR as two hex digits plus a space, e.g. bytes 3B,8F give "3B
+        ' Formats every byte of the ATR as two hex digits plus a space, e.g. bytes 3B,8F give "3B
         ' 8F ".
         mATRString = ""
         For i As Integer = 0 To ATR.Length - 1
@@ -112,7 +112,7 @@ Public Class TReaderObject
         LCardState = PCSC.TPCSC.TCardState.csUnknown
         '
         If (mSCardReaderState.cbAtr <> 0) Then
-            DecodeATR(mSCardReaderState.rgbATR)
+            DecodeATR(mSCardReaderState.rgbATR.Take(CInt(mSCardReaderState.cbAtr)).ToArray())
         End If
         '
         LEventState = mSCardReaderState.dwEventState
@@ -148,9 +148,9 @@ Public Class TReaderObject
         If (LCardState <> mCardState) Then
             mCardState = LCardState
             If (mCardState = PCSC.TPCSC.TCardState.csNoCard) Then
-                ' The handle is marked invalid without calling SCardDisconnect, so the next
-                ' SCConnect(ShareMode) opens a fresh connection instead of returning early.
-                mCardHandle = Form1.INVALID_HANDLE_VALUE
+                ' The handle is released and marked invalid, so the next SCConnect(ShareMode) opens a
+                ' fresh connection instead of returning early.
+                SCDisconnect()
             End If
             Call OnCardStateChanged()
         End If

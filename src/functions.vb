@@ -44,7 +44,7 @@ Partial Public Class functions
     ' text that ReadDatabase builds.
     Public Shared Sub ReadSoftware2Bsmart(ByVal dbPath As String, ByVal mode As String, ByVal sql As String)
         Try
-            Dim odbc_connString As String = "Driver={Microsoft Access Driver (*.mdb)};Dbq=" & dbPath & "\software2bsmart.mdb;Uid=Admin;Pwd=DB_PASSWORD_PLACEHOLDER;"
+            Dim odbc_connString As String = "Driver={Microsoft Access Driver (*.mdb)};Dbq=" & dbPath & "\software2bsmart.mdb;Uid=Admin;Pwd=DB_PASSWORD_PLACEHOLDER;ReadOnly=1;"
             Using odbc_connection As New OdbcConnection(odbc_connString)
                 odbc_connection.Open()
                 Using odbc_dataReader As OdbcDataReader = New OdbcCommand(sql, odbc_connection).ExecuteReader()

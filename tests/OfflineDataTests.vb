@@ -71,8 +71,10 @@ Public Class OfflineDataTests
         StringAssert.DoesNotContain("Mario", page)
     End Sub
 
+    ' Job 18: the page's query reads, and changes nothing.
     <Test()>
     Public Sub AQueryOfThePageGoesToItsCallback()
+        Window().GetFromOfflineDB("DELETE FROM mms_slampdesk_card", "riga")
         Dim from As Integer = Seen()
         Window().GetFromOfflineDB("SELECT idcard, punti FROM mms_slampdesk_card ORDER BY punti DESC", "riga")
         Dim page As String = WaitFor("""idcard"":""000123""", from)
@@ -101,7 +103,8 @@ Public Class OfflineDataTests
         StringAssert.Contains("""idcard"":""000123"",""punti"":""60""", page)
     End Sub
 
-    ' Job 20: welrevia's rows with an idcard, in the card number's order, then importFinish.
+    ' Job 20: welrevia's rows with an idcard, in the card number's order, then importFinish; a row
+    ' with a blank idcard, which Access's CDbl refuses, is left out.
     <Test()>
     Public Sub TheImportSendsEachCustomerWithACardThenFinishes()
         Run("archivio.mdb", "CREATE TABLE welrevia (idcard TEXT, nome TEXT, cognome TEXT, datanascita TEXT)")
@@ -130,11 +133,12 @@ Public Class OfflineDataTests
         StringAssert.DoesNotContain("Cliente4", page)
     End Sub
 
-    ' Job 21.
+    ' Job 21: the page's query reads, and changes nothing.
     <Test()>
     Public Sub InnerDataSetGivesTheRowsOfSoftware2Bsmart()
         Run("software2bsmart.mdb", "CREATE TABLE negozi (codice INTEGER, nome TEXT)")
         Run("software2bsmart.mdb", "INSERT INTO negozi VALUES (7, ?)", "Ottica ""Centro""")
+        Window().InnerDataSet("riga", "DELETE FROM negozi")
         Dim from As Integer = Seen()
         Window().InnerDataSet("riga", "SELECT codice, nome FROM negozi")
         StringAssert.Contains("""codice"":""7"",""nome"":""Ottica Centro""", WaitFor("Ottica", from))

@@ -173,6 +173,17 @@ Public Class SetupAndSettingsTests
         w.initQuaroTiaSetup()
         Assert.IsFalse(w.PanelLog.Visible)
     End Sub
+
+    ' Job 25: the default browser gets a web page, and the shell no program in its place.
+    <Test()>
+    Public Sub OnlyAWebPageGoesToTheDefaultBrowser()
+        Dim program As String = Path.Combine(Cards, "programma.sh")
+        File.WriteAllText(program, "#!/bin/sh" + vbLf + "touch " + program + ".ran" + vbLf)
+        Process.Start("chmod", "+x " + program).WaitForExit()
+        Window().openDefaultWebBrowser(program)
+        Pause(1)
+        Assert.IsFalse(File.Exists(program + ".ran"))
+    End Sub
 End Class
 
 <TestFixture()>
@@ -252,6 +263,14 @@ Public Class CardTests
         Dim from As Integer = Seen()
         InsertCard(Reader, 3, FamilyPin)
         WaitFor("script: jsInitEyesCard()", from)
+        ' the reader's ATR is the card's own bytes, not the whole buffer
+        Dim polled As New QuaroTia.TReaderObject(Reader, IntPtr.Zero)
+        Dim told As Boolean = False
+        AddHandler polled.CardStateChanged, Sub() told = True
+        polled.Start()
+        WaitUntil(Function() told, "the card's state")
+        polled.Dispose()
+        Assert.AreEqual("A2 13 10 91 ", polled.ATR)
 
         from = Seen()
         w.initEyesCard(123, 35) ' 35 points: the byte "#" in the card's content

@@ -2,8 +2,8 @@
  * Stand-in for the Access database engine: the ODBC driver "Microsoft Access Driver (*.mdb)" as a
  * thin layer over Debian's SQLite ODBC driver (libsqlite3odbc); the .mdb files here are SQLite files.
  * - SQLDriverConnect takes Dbq= as the database file (backslashes become slashes; a missing file
- *   is not created) and loads this same library into SQLite as an extension, which gives Access's
- *   Format(value, pattern) for dates and CDbl(value);
+ *   is not created), opens it for reading only with ReadOnly=1, and loads this same library into
+ *   SQLite as an extension, which gives Access's Format(value, pattern) for dates and CDbl(value);
  * - SQLPrepare and SQLExecDirect turn Access's text operator & into SQLite's ||.
  * Every other ODBC function is the SQLite driver's own (this library needs it, so the driver
  * manager finds them through it).
@@ -74,15 +74,27 @@ SQLRETURN SQL_API SQLDriverConnect(SQLHDBC dbc, SQLHWND hwnd, SQLCHAR *in, SQLSM
         real("SQLDriverConnect");
     size_t n = inlen == SQL_NTS ? strlen((const char *)in) : (size_t)inlen;
     char *attrs = strndup((const char *)in, n), *dbq = "", *p, *save, conn[8192];
+    int readonly = 0;
     Dl_info self;
     SQLRETURN r;
     for (p = strtok_r(attrs, ";", &save); p; p = strtok_r(NULL, ";", &save))
         if (!strncasecmp(p, "Dbq=", 4)) dbq = p + 4;
+        else if (!strncasecmp(p, "ReadOnly=", 9)) readonly = atoi(p + 9);
     for (p = dbq; *p; p++)
         if (*p == '\\') *p = '/';
     dladdr((void *)format_fn, &self);
     snprintf(conn, sizeof conn, "Database=%s;NoCreat=1;LoadExt=%s;", dbq, self.dli_fname);
     r = f(dbc, hwnd, (SQLCHAR *)conn, SQL_NTS, out, outmax, outlen, SQL_DRIVER_NOPROMPT);
+    if (SQL_SUCCEEDED(r) && readonly) {
+        SQLRETURN (*alloc)(SQLSMALLINT, SQLHANDLE, SQLHANDLE *) = real("SQLAllocHandle");
+        SQLRETURN (*exec)(SQLHSTMT, SQLCHAR *, SQLINTEGER) = real("SQLExecDirect");
+        SQLRETURN (*release)(SQLSMALLINT, SQLHANDLE) = real("SQLFreeHandle");
+        SQLHSTMT stmt;
+        if (SQL_SUCCEEDED(alloc(SQL_HANDLE_STMT, dbc, &stmt))) {
+            exec(stmt, (SQLCHAR *)"PRAGMA query_only = 1", SQL_NTS);
+            release(SQL_HANDLE_STMT, stmt);
+        }
+    }
     free(attrs);
     return r;
 }
@@ -114,8 +126,11 @@ static void format_fn(sqlite3_context *ctx, int argc, sqlite3_value **argv) {
     sqlite3_result_text(ctx, out, -1, SQLITE_TRANSIENT);
 }
 
+/* CDbl(value): the number, or Access's error for Null or a text that is no number. */
 static void cdbl_fn(sqlite3_context *ctx, int argc, sqlite3_value **argv) {
-    sqlite3_result_double(ctx, sqlite3_value_double(argv[0]));
+    int type = sqlite3_value_numeric_type(argv[0]);
+    if (type == SQLITE_INTEGER || type == SQLITE_FLOAT) sqlite3_result_double(ctx, sqlite3_value_double(argv[0]));
+    else sqlite3_result_error(ctx, "Data type mismatch in criteria expression.", -1);
 }
 
 int sqlite3_accessodbc_init(sqlite3 *db, char **err, const sqlite3_api_routines *api) {
