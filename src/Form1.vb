@@ -52,6 +52,26 @@ Public Class Form1
     ' PER IL CONTROLLO DELLA CONNESSIONE
     Private Event myNetworkAvailabilityChanged As NetworkAvailabilityChangedEventHandler
 
+    Public Sub New()
+        InitializeComponent()
+
+        SoftwareCard = New MasterCARD
+        mCriticalSection = New Object
+        mPCSCRaw = New PCSC.TPCSC
+
+        ' PIN placeholders of the cards' PIN lengths (2 characters for the 1K card, 3 for the
+        ' 256-byte card), as DBOfflinePwd has its placeholder; the blank chips keep the factory PIN.
+        strPinEyesCard = "PE"
+        strPinGiftCard = "PGC"
+        strPinAccessCard = "PAC"
+        strPinCard512 = "P52"
+        strPinVuotoChipGrande = StrDup(2, Chr(255))
+        strPinVuotoChipPiccolo = StrDup(3, Chr(255))
+
+        bkgPing = New BackgroundWorker
+        AddHandler bkgPing.DoWork, AddressOf OnWork
+    End Sub
+
     Public Function writeConfig(ByVal Variabile As String, ByVal Valore As String)
 
 
