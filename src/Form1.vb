@@ -46,7 +46,7 @@ Public Class Form1
     Public Shared eseguiImportazione As Boolean
 
     Public Shared islogged As Boolean 'verifica se è loggato con webservice
-    Public Shared mustPuy As Boolean 'verifica se deve ricaricare la card
+    Public Shared mustPay As Boolean 'verifica se deve ricaricare la card
     Public Shared ricreaCard As Boolean 'verifica se deve ricaricare la card
 
     ' PER IL CONTROLLO DELLA CONNESSIONE
@@ -460,7 +460,7 @@ Public Class Form1
 
     Public Sub initMustPay(ByVal val As Boolean)
         LogMessage("initMustPay : " + CStr(val), Color.Pink, True, True)
-        mustPuy = val
+        mustPay = val
     End Sub
 
     'QUESTA FUNZIONE VIENE CHIAMATA DAL LOGIN PER DICHIARARE LO STATO LOGGATO DELL'OTTICO
@@ -500,20 +500,20 @@ Public Class Form1
 
                 newValoreGift = String.Format("{0:000000}", valore) ' valore da aggiungere sulla giftcard
 
-                Dim granaccess As String = LeggiDatiFromMemory(24, 4, ContenutoAccessCARD)
-                Dim ivirtu As String = LeggiDatiFromMemory(35, 3, ContenutoAccessCARD)
-                Dim i As Double = CampoNumeroDeCodificato(DeComprimiCampo(ivirtu, 3), 1, 999999, 1)
-                ivirtu = ComprimiCampo(CampoNumeroCodificato(SoftwareCard.mcProprietario, 1, 999999, 1), 3)
+                Dim code As String = LeggiDatiFromMemory(24, 4, ContenutoAccessCARD)
+                Dim cidutente As String = LeggiDatiFromMemory(35, 3, ContenutoAccessCARD)
+                Dim idutente As Double = CampoNumeroDeCodificato(DeComprimiCampo(cidutente, 3), 1, 999999, 1)
+                cidutente = ComprimiCampo(CampoNumeroCodificato(SoftwareCard.mcProprietario, 1, 999999, 1), 3)
 
 
-                LogMessage("iutente: " + i.ToString() + "-" + ivirtu, Color.Blue, True, False)
+                LogMessage("iutente: " + idutente.ToString() + "-" + cidutente, Color.Blue, True, False)
                 LogMessage("code: " + gcardcod, Color.Blue, True, False)
                 LogMessage("newvalore: " + newValoreGift, Color.Blue, True, False)
                 LogMessage("icard: " + card, Color.Blue, True, False)
 
-                If (gcode = card.ToString Or granaccess <> CODICE_GIFT_CARD) Then
+                If (gcode = card.ToString Or code <> CODICE_GIFT_CARD) Then
 
-                    If (SoftwareCard.mcProprietario <> i.ToString) Then
+                    If (SoftwareCard.mcProprietario <> idutente.ToString) Then
                         LogMessage("Accesscard già inizializzata da altra utenza", Color.Black, True, False)
                         WebBrowser1.Document.InvokeScript("showAlert", New Object() {"Non hai i permessi per scrivere sulla card inserita."})
                     Else
@@ -524,7 +524,7 @@ Public Class Form1
 
                         If (ricreaCard = True) Then
                             ContenutoAccessCARD = ScriviDatiToMemory(24, 4, CODICE_GIFT_CARD, ContenutoAccessCARD)
-                            ContenutoAccessCARD = ScriviDatiToMemory(35, 3, ivirtu, ContenutoAccessCARD)
+                            ContenutoAccessCARD = ScriviDatiToMemory(35, 3, cidutente, ContenutoAccessCARD)
                             ricreaCard = False
                         End If
 
@@ -875,7 +875,7 @@ Public Class Form1
 
                             Dim windowUrl As String = SERVER_URL + "start.php"
 
-                            If (mustPuy) Then windowUrl = SERVER_URL + "rinnova.php"
+                            If (mustPay) Then windowUrl = SERVER_URL + "rinnova.php"
 
 
                             If (ModalitaOffLine) Then
@@ -1384,9 +1384,9 @@ Public Class Form1
                 If (code.Substring(0, 1) = "F" Or code.Substring(0, 1) = "E") Then
 
                     Dim oldcard As String = System.Windows.Forms.Application.StartupPath + "\oldcard\SmartCard" + code.Substring(0, 2) + "Read.txt"
-                    Dim ivirtu1 As String
-                    Dim ivalore1 As String
-                    Dim cardFullFunctionality As Double
+                    Dim cvalore1 As String
+                    Dim cidutente1 As String
+                    Dim valore As Double
 
                     ' card rinnovata con spazio smart primo modello
                     Dim spazioAccessPacket As String = LeggiDatiFromMemory(45, 2, ContenutoCard)
@@ -1397,18 +1397,18 @@ Public Class Form1
                             WebBrowser1.ObjectForScripting = Me
                             WebBrowser1.Document.InvokeScript("ErrorAlert", New Object() {"Non è possibile convertire una card in modalità offline"})
                         Else
-                            ivirtu1 = LeggiDatiFromMemory(32, 3, ContenutoCard)
-                            cardFullFunctionality = CampoNumeroDeCodificato(DeComprimiCampo(ivirtu1, 3), 1, 999999, 1)
+                            cvalore1 = LeggiDatiFromMemory(32, 3, ContenutoCard)
+                            valore = CampoNumeroDeCodificato(DeComprimiCampo(cvalore1, 3), 1, 999999, 1)
 
-                            ivalore1 = LeggiDatiFromMemory(29, 2, ContenutoCard)
-                            Dim cardIDCOD = CampoNumeroDeCodificato(DeComprimiCampo(ivalore1, 2), 1, 9999, 1)
+                            cidutente1 = LeggiDatiFromMemory(29, 2, ContenutoCard)
+                            Dim idutente = CampoNumeroDeCodificato(DeComprimiCampo(cidutente1, 2), 1, 9999, 1)
 
                             contentCard = ReadOldCardFromFile(ContenutoCard, oldcard)
 
                             param = "tipocard=eyes" + _
                                         "&oldcard=" + code.Substring(0, 2) + _
-                                        "&idutente=" + cardIDCOD.ToString() + _
-                                        "&valore=" + Trim(cardFullFunctionality.ToString()) + _
+                                        "&idutente=" + idutente.ToString() + _
+                                        "&valore=" + Trim(valore.ToString()) + _
                                         "&contenuto=" + contentCard
 
                             Dim postDatabyte() As Byte = Encoding.ASCII.GetBytes(param)
@@ -1423,27 +1423,27 @@ Public Class Form1
                         ' se la ha la può leggere e vedere compreso il saldo casse
                         ' se non la ha appare il checkup generico        
 
-                        Dim ivalore As String
-                        Dim cardFullFunctionalityV As Double
+                        Dim cidutente As String
+                        Dim idutente As Double
 
-                        Dim cardIDCODV = CampoNumeroDeCodificato(DeComprimiCampo(LeggiDatiFromMemory(28, 1, ContenutoCard), 1), 1, 255, 1)
-                        ivalore = LeggiDatiFromMemory(29, 3, ContenutoCard)
-                        cardFullFunctionalityV = CampoNumeroDeCodificato(DeComprimiCampo(ivalore, 3), 1, 999999, 1)
+                        Dim idgruppo = CampoNumeroDeCodificato(DeComprimiCampo(LeggiDatiFromMemory(28, 1, ContenutoCard), 1), 1, 255, 1)
+                        cidutente = LeggiDatiFromMemory(29, 3, ContenutoCard)
+                        idutente = CampoNumeroDeCodificato(DeComprimiCampo(cidutente, 3), 1, 999999, 1)
 
-                        Dim ivirtuS As String = LeggiDatiFromMemory(32, 6, ContenutoCard)
+                        Dim idcard As String = LeggiDatiFromMemory(32, 6, ContenutoCard)
                         Dim link As String = SERVER_URL + "check_card.php"
 
                         param = "?refreshToken=" + System.Guid.NewGuid.ToString() + _
                                     "&tipocard=eyes" + _
-                                    "&idgruppo=" + cardIDCODV.ToString() + _
-                                    "&idutente=" + cardFullFunctionalityV.ToString() + _
-                                    "&idcard=" + ivirtuS.ToString() + _
+                                    "&idgruppo=" + idgruppo.ToString() + _
+                                    "&idutente=" + idutente.ToString() + _
+                                    "&idcard=" + idcard.ToString() + _
                                     "&contenuto=" + System.Net.WebUtility.UrlEncode(ContenutoCard)
 
                         If (ModalitaOffLine) Then
-                            If (SoftwareCard.mcIdLicenza = cardFullFunctionalityV) Then
+                            If (SoftwareCard.mcIdLicenza = idutente) Then
                                 link = SERVER_URL + "archivio_card.html"
-                                param = "?idcard=" + ivirtuS.ToString() + "&pageback=familycard"
+                                param = "?idcard=" + idcard.ToString() + "&pageback=familycard"
                             Else
                                 WebBrowser1.ObjectForScripting = Me
                                 WebBrowser1.Document.InvokeScript("ErrorAlert", New Object() {"Non è possibile visualizzare card."})
@@ -1486,7 +1486,7 @@ Public Class Form1
             Dim cidcard As String
 
 
-            Dim ivirtu1 As String = ComprimiCampo(CampoNumeroCodificato(SoftwareCard.mcProprietario, 1, 999999, 1), 3)
+            Dim cidutente As String = ComprimiCampo(CampoNumeroCodificato(SoftwareCard.mcProprietario, 1, 999999, 1), 3)
             cgruppo = ComprimiCampo(CampoNumeroCodificato(SoftwareCard.mcGruppo, 1, 255, 1), 1)
 
             punti1 = ComprimiCampo(CampoNumeroCodificato(punti, 1, 999999, 1), 3)
@@ -1495,7 +1495,7 @@ Public Class Form1
 
 
             ContenutoCard = ScriviDatiToMemory(28, 1, cgruppo, ContenutoCard)
-            ContenutoCard = ScriviDatiToMemory(29, 3, ivirtu1, ContenutoCard)
+            ContenutoCard = ScriviDatiToMemory(29, 3, cidutente, ContenutoCard)
             ContenutoCard = ScriviDatiToMemory(32, 6, cidcard, ContenutoCard)
             ContenutoCard = ScriviDatiToMemory(45, 2, "C1", ContenutoCard)
 
@@ -1540,12 +1540,12 @@ Public Class Form1
 
                             Dim valoregift As String = LeggiDatiFromMemory(28, 6, ContenutoAccessCARD)
 
-                            Dim ivirtu1 As String = LeggiDatiFromMemory(35, 3, ContenutoAccessCARD)
-                            Dim i As Double = CampoNumeroDeCodificato(DeComprimiCampo(ivirtu1, 3), 1, 999999, 1)
+                            Dim cidutente As String = LeggiDatiFromMemory(35, 3, ContenutoAccessCARD)
+                            Dim idutente As Double = CampoNumeroDeCodificato(DeComprimiCampo(cidutente, 3), 1, 999999, 1)
                             Dim cardcode As String = System.Net.WebUtility.UrlEncode(ContenutoAccessCARD.ToString())
 
                             param = "tipocard=gift" + _
-                                        "&idutente=" + i.ToString() + _
+                                        "&idutente=" + idutente.ToString() + _
                                         "&valore=" + valoregift.ToString() + _
                                         "&contenuto=" + cardcode
 
@@ -1563,25 +1563,25 @@ Public Class Form1
                         ' se la ha la può leggere e vedere compreso il saldo casse
                         ' se non la ha appare il checkup generico
 
-                        Dim ivcard = LeggiDatiFromMemory(35, 3, ContenutoAccessCARD)
-                        Dim icard As Double = CampoNumeroDeCodificato(DeComprimiCampo(ivcard, 3), 1, 999999, 1)
+                        Dim cidutente = LeggiDatiFromMemory(35, 3, ContenutoAccessCARD)
+                        Dim idutente As Double = CampoNumeroDeCodificato(DeComprimiCampo(cidutente, 3), 1, 999999, 1)
 
-                        Dim gifticard = LeggiDatiFromMemory(38, 6, ContenutoAccessCARD)
+                        Dim idcard = LeggiDatiFromMemory(38, 6, ContenutoAccessCARD)
 
                         Dim link As String = SERVER_URL + "check_card.php"
 
                         Dim contenutogift = System.Net.WebUtility.UrlEncode(ContenutoAccessCARD.ToString())
                         param = "?refreshToken=" + System.Guid.NewGuid.ToString() + _
                                     "&tipocard=gift" + _
-                                    "&idutente=" + icard.ToString() + _
-                                    "&idcard=" + gifticard.ToString() + _
+                                    "&idutente=" + idutente.ToString() + _
+                                    "&idcard=" + idcard.ToString() + _
                                     "&contenuto=" + contenutogift
 
 
                         If (ModalitaOffLine) Then
-                            If (SoftwareCard.mcIdLicenza = icard) Then
+                            If (SoftwareCard.mcIdLicenza = idutente) Then
                                 link = SERVER_URL + "giftcard_dettaglio.html"
-                                param = "?idcard=" + gifticard.ToString() + "&pageback=giftcard"
+                                param = "?idcard=" + idcard.ToString() + "&pageback=giftcard"
                             Else
                                 WebBrowser1.ObjectForScripting = Me
                                 WebBrowser1.Document.InvokeScript("ErrorAlert", New Object() {"Non è possibile visualizzare card di altri ottici in modalità offline"})
@@ -1618,15 +1618,15 @@ Public Class Form1
 
             ContenutoAccessCARD = ScriviDatiToMemory(24, 4, CODICE_GIFT_CARD, ContenutoAccessCARD)
 
-            Dim ivirtu As String
+            Dim cidutente As String
             Dim cidcard As String
-            ivirtu = ComprimiCampo(CampoNumeroCodificato(SoftwareCard.mcProprietario, 1, 999999, 1), 3)
+            cidutente = ComprimiCampo(CampoNumeroCodificato(SoftwareCard.mcProprietario, 1, 999999, 1), 3)
             cidcard = String.Format("{0:000000}", idCard)
             Dim nvalore As String = String.Format("{0:000000}", valoreGift)
 
             ContenutoAccessCARD = ScriviDatiToMemory(28, 6, nvalore, ContenutoAccessCARD)
 
-            ContenutoAccessCARD = ScriviDatiToMemory(35, 3, ivirtu, ContenutoAccessCARD)
+            ContenutoAccessCARD = ScriviDatiToMemory(35, 3, cidutente, ContenutoAccessCARD)
             ContenutoAccessCARD = ScriviDatiToMemory(38, 6, cidcard, ContenutoAccessCARD)
 
 
@@ -1651,15 +1651,15 @@ Public Class Form1
 
             ContenutoAccessCARD = ScriviDatiToMemory(24, 2, "--", ContenutoAccessCARD)
 
-            Dim ivirtu As String
+            Dim cidutente As String
             Dim nvalore As String
 
             nvalore = String.Format("{0:000000}", 0)
-            ivirtu = ComprimiCampo(CampoNumeroCodificato(SoftwareCard.mcProprietario, 1, 999999, 1), 3)
+            cidutente = ComprimiCampo(CampoNumeroCodificato(SoftwareCard.mcProprietario, 1, 999999, 1), 3)
 
             ContenutoAccessCARD = ScriviDatiToMemory(28, 6, nvalore, ContenutoAccessCARD)
 
-            ContenutoAccessCARD = ScriviDatiToMemory(35, 3, ivirtu, ContenutoAccessCARD)
+            ContenutoAccessCARD = ScriviDatiToMemory(35, 3, cidutente, ContenutoAccessCARD)
 
 
             If islogged = True Then
