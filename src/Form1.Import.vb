@@ -36,7 +36,6 @@ Public Partial Class functions
         Dim odbc_dataReader As OdbcDataReader
         Dim odbc_command As OdbcCommand
         Dim odbc_cmdString As String
-        Dim odbc_colonne As Integer
 
 
         Try
@@ -50,7 +49,6 @@ Public Partial Class functions
 
             'Query per pazienti
             odbc_cmdString = "SELECT *, format([datanascita], 'yyyy-MM-dd') as dataformattata from welrevia where nome<>'' and Trim(idcard)<>'' order by CDbl(idcard)"
-            odbc_colonne = 5
 
             ' create objects for database access
             Using odbc_connection As New OdbcConnection(odbc_connString)
@@ -97,12 +95,11 @@ Public Partial Class functions
 
                             ' One-second pause per row paces the page, so 100 rows take about 100
                             ' seconds.
-                            Dim lResult As String = Await WaitAsynchronouslyAsync()
-                            Dim lTesto = lResult
+                            Await WaitAsynchronouslyAsync()
 
                         Catch ex As Exception
                             ' A failing row is logged and the loop moves on to the next one.
-                            Form1.LogMessage("ReadDatabase dataReader error : " + ex.Message.ToString(), Color.Red, True, False)
+                            Form1.LogMessage("ReadDatabase dataReader error : " + ex.Message, Color.Red, True, False)
                         End Try
                     End While
 
@@ -114,13 +111,13 @@ Public Partial Class functions
                     Form1.WebBrowser1.Document.InvokeScript("importFinish", New Object() {})
 
                 Catch ex As Exception
-                    Form1.LogMessage("ReadDatabase connection error : " + ex.Message.ToString(), Color.Red, True, False)
-                    Form1.WebBrowser1.Document.InvokeScript("ErrorAlert", New Object() {ex.Message.ToString()})
+                    Form1.LogMessage("ReadDatabase connection error : " + ex.Message, Color.Red, True, False)
+                    Form1.WebBrowser1.Document.InvokeScript("ErrorAlert", New Object() {ex.Message})
                 End Try
             End Using
 
         Catch ex As Exception
-            Form1.LogMessage("ReadDatabase - ERRORE : " + ex.Message.ToString(), Color.Red, True, False)
+            Form1.LogMessage("ReadDatabase - ERRORE : " + ex.Message, Color.Red, True, False)
         End Try
     End Function
 

@@ -205,11 +205,11 @@ Public Class Form1
                     End If
                 End If
             Catch ex As Exception
-                LogMessage("non riesco ad accedere a c:\bsmart.conf: " + ex.Message.ToString(), Color.Red, True, False)
+                LogMessage("non riesco ad accedere a c:\bsmart.conf: " + ex.Message, Color.Red, True, False)
             End Try
 
         Catch ex As Exception
-            LogMessage("ERROR (initQuaroTiaSetup): " + ex.Message.ToString(), Color.Red, True, False)
+            LogMessage("ERROR (initQuaroTiaSetup): " + ex.Message, Color.Red, True, False)
         End Try
 
     End Sub
@@ -223,7 +223,7 @@ Public Class Form1
             functions.WriteConfigFile("[PANEL-LOG]", Val, Application.StartupPath + "\setup\config.txt")
 
         Catch ex As Exception
-            LogMessage("showHideLogWindow : " + ex.Message.ToString(), Color.Red, True, False)
+            LogMessage("showHideLogWindow : " + ex.Message, Color.Red, True, False)
         End Try
 
     End Sub
@@ -269,20 +269,20 @@ Public Class Form1
                             WebBrowser1.Document.InvokeScript(callBack, New Object() {js})
 
                         Catch ex As Exception
-                            LogMessage("GetFromOfflineDB error : " + "dataReader : " + ex.Message.ToString(), Color.Red, True, False)
+                            LogMessage("GetFromOfflineDB error : " + "dataReader : " + ex.Message, Color.Red, True, False)
                         End Try
 
                     End While
                     dr.Close()
 
                 Catch ex As Exception
-                    LogMessage("connection : " + ex.Message.ToString(), Color.Red, True, False)
+                    LogMessage("connection : " + ex.Message, Color.Red, True, False)
                 End Try
 
             End Using
 
         Catch ex As Exception
-            LogMessage("GetFromOfflineDB : " + ex.Message.ToString(), Color.Red, True, False)
+            LogMessage("GetFromOfflineDB : " + ex.Message, Color.Red, True, False)
         End Try
 
     End Sub
@@ -347,7 +347,7 @@ Public Class Form1
                             End If
 
                         Catch ex As Exception
-                            LogMessage("dataReader : " + ex.Message.ToString(), Color.Red, True, False)
+                            LogMessage("dataReader : " + ex.Message, Color.Red, True, False)
                         End Try
 
                     End While
@@ -358,13 +358,13 @@ Public Class Form1
                     WebBrowser1.Document.InvokeScript("AttivaTabella", New Object() {})
 
                 Catch ex As Exception
-                    LogMessage("connection : " + ex.Message.ToString(), Color.Red, True, False)
+                    LogMessage("connection : " + ex.Message, Color.Red, True, False)
                 End Try
 
             End Using
 
         Catch ex As Exception
-            LogMessage("ReadOfflineDB : " + ex.Message.ToString(), Color.Red, True, False)
+            LogMessage("ReadOfflineDB : " + ex.Message, Color.Red, True, False)
         End Try
 
     End Sub
@@ -394,7 +394,7 @@ Public Class Form1
             Next
 
         Catch ex As Exception
-            LogMessage("saveImpostazioni : " + ex.Message.ToString(), Color.Red, True, False)
+            LogMessage("saveImpostazioni : " + ex.Message, Color.Red, True, False)
         End Try
 
     End Sub
@@ -414,8 +414,8 @@ Public Class Form1
             LogMessage(Application.StartupPath + "\tv.exe", Color.Black, True, False)
             Process.Start(Application.StartupPath + "\tv.exe")
         Catch ex As Exception
-            WebBrowser1.Document.InvokeScript("ErrorAlert", New Object() {ex.Message.ToString()})
-            LogMessage("openTeamViewer : " + ex.Message.ToString(), Color.Red, True, False)
+            WebBrowser1.Document.InvokeScript("ErrorAlert", New Object() {ex.Message})
+            LogMessage("openTeamViewer : " + ex.Message, Color.Red, True, False)
         End Try
     End Sub
     Public Sub openApplication(ByVal app As String, ByVal path As String)
@@ -429,8 +429,8 @@ Public Class Form1
             Process.Start(path + app)
 
         Catch ex As Exception
-            WebBrowser1.Document.InvokeScript("ErrorAlert", New Object() {ex.Message.ToString()})
-            LogMessage("openApplication : " + ex.Message.ToString(), Color.Red, True, False)
+            WebBrowser1.Document.InvokeScript("ErrorAlert", New Object() {ex.Message})
+            LogMessage("openApplication : " + ex.Message, Color.Red, True, False)
         End Try
     End Sub
 
@@ -495,7 +495,6 @@ Public Class Form1
             If sState = "available" Then
 
                 Dim gcode As String = LeggiDatiFromMemory(38, 6, ContenutoAccessCARD)
-                Dim gcardid As String = LeggiDatiFromMemory(28, 6, ContenutoAccessCARD)
                 Dim gcardcod As String = LeggiDatiFromMemory(45, 2, ContenutoAccessCARD)
 
                 newValoreGift = String.Format("{0:000000}", valore) ' valore da aggiungere sulla giftcard
@@ -552,7 +551,7 @@ Public Class Form1
 
 
         Catch ex As Exception
-            LogMessage("updateGiftCard : " + ex.Message.ToString(), Color.Red, True, False)
+            LogMessage("updateGiftCard : " + ex.Message, Color.Red, True, False)
         End Try
 
     End Sub
@@ -609,7 +608,7 @@ Public Class Form1
 
             End If
         Catch ex As Exception
-            LogMessage("updateCard : " + ex.Message.ToString(), Color.Red, True, False)
+            LogMessage("updateCard : " + ex.Message, Color.Red, True, False)
         End Try
     End Sub
     Public Sub updateOffline()
@@ -701,9 +700,7 @@ Public Class Form1
 
             LogMessage("CallbackNetworkChange ", Color.Pink, True, True)
 
-            Dim ev = Me
-
-            ev.LogMessage("params : " + e.IsAvailable.ToString(), Color.Black, True, False)
+            LogMessage("params : " + e.IsAvailable.ToString(), Color.Black, True, False)
 
             If (e.IsAvailable) Then
                 SetModalitaOffline(False)
@@ -726,7 +723,7 @@ Public Class Form1
             Me.oldColor = Me.StatusFooter.BackColor
 
         Catch ex As Exception
-            LogMessage("updateCard : " + ex.Message.ToString(), Color.Red, True, False)
+            LogMessage("updateCard : " + ex.Message, Color.Red, True, False)
         End Try
     End Sub
 
@@ -750,7 +747,7 @@ Public Class Form1
             End If
 
         Catch ex As Exception
-            LogMessage("SetModalitaOffline : " + ex.Message.ToString(), Color.Red, True, False)
+            LogMessage("SetModalitaOffline : " + ex.Message, Color.Red, True, False)
         End Try
 
     End Function
@@ -821,7 +818,7 @@ Public Class Form1
             LogResult("SCardEstablishContext", Res)
 
         Catch ex As Exception
-            LogMessage("InitPCSC : " + ex.Message.ToString(), Color.Red, True, False)
+            LogMessage("InitPCSC : " + ex.Message, Color.Red, True, False)
         End Try
 
     End Sub
@@ -902,7 +899,7 @@ Public Class Form1
 
             End SyncLock
         Catch ex As Exception
-            LogMessage("CardStateChanged : " + ex.Message.ToString(), Color.Red, True, False)
+            LogMessage("CardStateChanged : " + ex.Message, Color.Red, True, False)
         End Try
     End Sub
 
@@ -930,7 +927,7 @@ Public Class Form1
             End SyncLock
 
         Catch ex As Exception
-            LogMessage("resetLettore : " + ex.Message.ToString(), Color.Red, True, False)
+            LogMessage("resetLettore : " + ex.Message, Color.Red, True, False)
         End Try
 
     End Sub
@@ -1001,7 +998,7 @@ Public Class Form1
             oldColor = Me.StatusFooter.BackColor
 
         Catch ex As Exception
-            LogMessage("UpdatePCSCReaderList : " + ex.Message.ToString(), Color.Red, True, False)
+            LogMessage("UpdatePCSCReaderList : " + ex.Message, Color.Red, True, False)
         End Try
 
     End Sub
@@ -1012,9 +1009,9 @@ Public Class Form1
         SyncLock mCriticalSection
 
             If ErrorCode = 0 Then
-                LogMessage(FunctionName + Convert.ToString(" succeeded."), Color.Green, True, False)
+                LogMessage(FunctionName + " succeeded.", Color.Green, True, False)
             ElseIf ErrorCode > &H80100000UI Then
-                Me.LogMessage(String.Format(FunctionName + Convert.ToString(" failed with PC/SC error code 0x{0:X8} ") & "(" & mPCSCRaw.ScErrToSymbol(ErrorCode) & ").", ErrorCode), Color.Red, True, False)
+                Me.LogMessage(String.Format(FunctionName + " failed with PC/SC error code 0x{0:X8} " & "(" & mPCSCRaw.ScErrToSymbol(ErrorCode) & ").", ErrorCode), Color.Red, True, False)
             Else
                 LogMessage("SCardTransmit failed with Windows error code " + ErrorCode.ToString(), Color.Black, True, False)
             End If
@@ -1063,7 +1060,7 @@ Public Class Form1
 
 
         Catch ex As Exception
-            LogMessage("GetPCSCReaderList : " + ex.Message.ToString(), Color.Red, True, False)
+            LogMessage("GetPCSCReaderList : " + ex.Message, Color.Red, True, False)
         End Try
 
     End Sub
@@ -1085,7 +1082,7 @@ Public Class Form1
                 End If
             End SyncLock
         Catch ex As Exception
-            LogMessage("ReaderListChanged : " + ex.Message.ToString(), Color.Red, True, False)
+            LogMessage("ReaderListChanged : " + ex.Message, Color.Red, True, False)
         End Try
     End Sub
 
@@ -1111,7 +1108,7 @@ Public Class Form1
                 PCSC.TPCSC.SCardReleaseContext(mPCSCDeviceContext)
             End If
         Catch ex As Exception
-            LogMessage("Form1_FormClosed : " + ex.Message.ToString(), Color.Red, True, False)
+            LogMessage("Form1_FormClosed : " + ex.Message, Color.Red, True, False)
         End Try
     End Sub
 
@@ -1127,7 +1124,7 @@ Public Class Form1
                 PanelLog.Height = 175
             End If
         Catch ex As Exception
-            LogMessage("PanelLog_Click : " + ex.Message.ToString(), Color.Red, True, False)
+            LogMessage("PanelLog_Click : " + ex.Message, Color.Red, True, False)
         End Try
 
     End Sub
@@ -1175,7 +1172,7 @@ Public Class Form1
 
 
         Catch ex As Exception
-            LogMessage("DoMCardTest : " + ex.Message.ToString(), Color.Red, True, False)
+            LogMessage("DoMCardTest : " + ex.Message, Color.Red, True, False)
         End Try
 
     End Sub
@@ -1218,7 +1215,7 @@ Public Class Form1
             LogResult("MCardConnect", lReturn)
 
         Catch ex As Exception
-            LogMessage("ConnectCard : " + ex.Message.ToString(), Color.Red, True, False)
+            LogMessage("ConnectCard : " + ex.Message, Color.Red, True, False)
         End Try
 
     End Sub
@@ -1244,7 +1241,7 @@ Public Class Form1
 
             DoCardTest()
         Catch ex As Exception
-            LogMessage("DoConnectToMemCard : " + ex.Message.ToString(), Color.Red, True, False)
+            LogMessage("DoConnectToMemCard : " + ex.Message, Color.Red, True, False)
         End Try
 
     End Sub
@@ -1363,7 +1360,7 @@ Public Class Form1
             EndMemoryCardProcess()
 
         Catch ex As Exception
-            LogMessage("DoCardTest : " + ex.Message.ToString(), Color.Red, True, False)
+            LogMessage("DoCardTest : " + ex.Message, Color.Red, True, False)
         End Try
 
     End Sub
@@ -1437,13 +1434,13 @@ Public Class Form1
                                     "&tipocard=eyes" + _
                                     "&idgruppo=" + idgruppo.ToString() + _
                                     "&idutente=" + idutente.ToString() + _
-                                    "&idcard=" + idcard.ToString() + _
+                                    "&idcard=" + idcard + _
                                     "&contenuto=" + System.Net.WebUtility.UrlEncode(ContenutoCard)
 
                         If (ModalitaOffLine) Then
                             If (SoftwareCard.mcIdLicenza = idutente) Then
                                 link = SERVER_URL + "archivio_card.html"
-                                param = "?idcard=" + idcard.ToString() + "&pageback=familycard"
+                                param = "?idcard=" + idcard + "&pageback=familycard"
                             Else
                                 WebBrowser1.ObjectForScripting = Me
                                 WebBrowser1.Document.InvokeScript("ErrorAlert", New Object() {"Non è possibile visualizzare card."})
@@ -1452,9 +1449,9 @@ Public Class Form1
                         End If
 
                         WebBrowser1.ObjectForScripting = Me
-                        WebBrowser1.Navigate(link + param.ToString())
+                        WebBrowser1.Navigate(link + param)
 
-                        LogMessage(link + param.ToString(), Color.Black, True, False)
+                        LogMessage(link + param, Color.Black, True, False)
                     End If
                 Else
                     If Not ModalitaOffLine Then
@@ -1468,7 +1465,7 @@ Public Class Form1
                 End If
             End If
         Catch ex As Exception
-            LogMessage("LeggiFamilyCard : " + ex.Message.ToString(), Color.Red, True, False)
+            LogMessage("LeggiFamilyCard : " + ex.Message, Color.Red, True, False)
         End Try
 
     End Sub
@@ -1510,7 +1507,7 @@ Public Class Form1
 
 
         Catch ex As Exception
-            LogMessage("initEyesCard : " + ex.Message.ToString(), Color.Red, True, False)
+            LogMessage("initEyesCard : " + ex.Message, Color.Red, True, False)
         End Try
     End Sub
 
@@ -1542,19 +1539,19 @@ Public Class Form1
 
                             Dim cidutente As String = LeggiDatiFromMemory(35, 3, ContenutoAccessCARD)
                             Dim idutente As Double = CampoNumeroDeCodificato(DeComprimiCampo(cidutente, 3), 1, 999999, 1)
-                            Dim cardcode As String = System.Net.WebUtility.UrlEncode(ContenutoAccessCARD.ToString())
+                            Dim cardcode As String = System.Net.WebUtility.UrlEncode(ContenutoAccessCARD)
 
                             param = "tipocard=gift" + _
                                         "&idutente=" + idutente.ToString() + _
-                                        "&valore=" + valoregift.ToString() + _
+                                        "&valore=" + valoregift + _
                                         "&contenuto=" + cardcode
 
 
                             WebBrowser1.ObjectForScripting = Me
                             Dim link As String
                             link = SERVER_URL + "convert_card.php"
-                            LogMessage(link + "?refreshToken=" + System.Guid.NewGuid.ToString() + "&" + param.ToString(), Color.Black, True, False)
-                            Me.WebBrowser1.Navigate(link + "?refreshToken=" + System.Guid.NewGuid.ToString() + "&" + param.ToString())
+                            LogMessage(link + "?refreshToken=" + System.Guid.NewGuid.ToString() + "&" + param, Color.Black, True, False)
+                            Me.WebBrowser1.Navigate(link + "?refreshToken=" + System.Guid.NewGuid.ToString() + "&" + param)
 
                         End If
                     Else
@@ -1570,18 +1567,18 @@ Public Class Form1
 
                         Dim link As String = SERVER_URL + "check_card.php"
 
-                        Dim contenutogift = System.Net.WebUtility.UrlEncode(ContenutoAccessCARD.ToString())
+                        Dim contenutogift = System.Net.WebUtility.UrlEncode(ContenutoAccessCARD)
                         param = "?refreshToken=" + System.Guid.NewGuid.ToString() + _
                                     "&tipocard=gift" + _
                                     "&idutente=" + idutente.ToString() + _
-                                    "&idcard=" + idcard.ToString() + _
+                                    "&idcard=" + idcard + _
                                     "&contenuto=" + contenutogift
 
 
                         If (ModalitaOffLine) Then
                             If (SoftwareCard.mcIdLicenza = idutente) Then
                                 link = SERVER_URL + "giftcard_dettaglio.html"
-                                param = "?idcard=" + idcard.ToString() + "&pageback=giftcard"
+                                param = "?idcard=" + idcard + "&pageback=giftcard"
                             Else
                                 WebBrowser1.ObjectForScripting = Me
                                 WebBrowser1.Document.InvokeScript("ErrorAlert", New Object() {"Non è possibile visualizzare card di altri ottici in modalità offline"})
@@ -1591,9 +1588,9 @@ Public Class Form1
 
 
                         WebBrowser1.ObjectForScripting = Me
-                        WebBrowser1.Navigate(link + param.ToString())
+                        WebBrowser1.Navigate(link + param)
 
-                        LogMessage(link + param.ToString(), Color.Black, True, False)
+                        LogMessage(link + param, Color.Black, True, False)
 
                     End If
                 Else
@@ -1607,7 +1604,7 @@ Public Class Form1
                 End If
             End If
         Catch ex As Exception
-            LogMessage("LeggiGiftCard : " + ex.Message.ToString(), Color.Red, True, False)
+            LogMessage("LeggiGiftCard : " + ex.Message, Color.Red, True, False)
         End Try
     End Sub
 
@@ -1639,7 +1636,7 @@ Public Class Form1
             End If
 
         Catch ex As Exception
-            LogMessage("initGiftCard : " + ex.Message.ToString(), Color.Red, True, False)
+            LogMessage("initGiftCard : " + ex.Message, Color.Red, True, False)
         End Try
 
     End Sub
@@ -1668,7 +1665,7 @@ Public Class Form1
             End If
 
         Catch ex As Exception
-            LogMessage("resettaGiftCard : " + ex.Message.ToString(), Color.Red, True, False)
+            LogMessage("resettaGiftCard : " + ex.Message, Color.Red, True, False)
         End Try
     End Sub
 
@@ -1690,7 +1687,7 @@ Public Class Form1
             End If
 
         Catch ex As Exception
-            LogMessage("resettaGiftCard : " + ex.Message.ToString(), Color.Red, True, False)
+            LogMessage("resettaGiftCard : " + ex.Message, Color.Red, True, False)
         End Try
 
     End Sub
@@ -1712,7 +1709,7 @@ Public Class Form1
 
 
         Catch ex As Exception
-            LogMessage("InsertToMemory : " + ex.Message.ToString(), Color.Red, True, False)
+            LogMessage("InsertToMemory : " + ex.Message, Color.Red, True, False)
         End Try
 
     End Function
@@ -1732,7 +1729,7 @@ Public Class Form1
             LogMessage("MCardVerifyPIN OK", Color.Green, True, False)
             Return True
         Catch ex As Exception
-            LogMessage("DoPinTest : " + ex.Message.ToString(), Color.Red, True, False)
+            LogMessage("DoPinTest : " + ex.Message, Color.Red, True, False)
             Return False
         End Try
 
@@ -1782,7 +1779,7 @@ Public Class Form1
             DoReadCard(lLen)
 
         Catch ex As Exception
-            LogMessage("DoWriteCard : " + ex.Message.ToString(), Color.Red, True, False)
+            LogMessage("DoWriteCard : " + ex.Message, Color.Red, True, False)
         End Try
 
 
@@ -1823,7 +1820,7 @@ Public Class Form1
 
             LogMessage("Data read from card (" & lLen & ") is: " & ListOut, Color.Black, True, False)
         Catch ex As Exception
-            LogMessage("DoReadCard : " + ex.Message.ToString(), Color.Red, True, False)
+            LogMessage("DoReadCard : " + ex.Message, Color.Red, True, False)
         End Try
     End Sub
 
@@ -1835,7 +1832,7 @@ Public Class Form1
             Dim res As Long
             Dim l As Long
             Dim pbAttrTemp As String
-            pbAttrTemp = Convert.ToString(100)
+            pbAttrTemp = "100"
             l = 1
             res = MCardGetAttrib(hMCardContext, dwAttrId, pbAttrTemp, l)
             If res <> 0 Then
@@ -1846,7 +1843,7 @@ Public Class Form1
             pbAttr = Asc(pbAttrTemp)
 
         Catch ex As Exception
-            LogMessage("MCardGetAttribLong : " + ex.Message.ToString(), Color.Red, True, False)
+            LogMessage("MCardGetAttribLong : " + ex.Message, Color.Red, True, False)
         End Try
     End Function
 
@@ -1903,7 +1900,7 @@ Public Class Form1
 
             Return sBuilder.ToString()
         Catch ex As Exception
-            Form1.LogMessage("GetMd5Hash : " + ex.Message.ToString(), Color.Red, True, False)
+            Form1.LogMessage("GetMd5Hash : " + ex.Message, Color.Red, True, False)
         End Try
     End Function
 
@@ -1996,7 +1993,7 @@ Public Class Form1
             ' la disponibilita di rete viene gestita direttamente dai metodi di javascript
 
         Catch ex As Exception
-            LogMessage("Form1_Load : " + ex.Message.ToString(), Color.Red, True, False)
+            LogMessage("Form1_Load : " + ex.Message, Color.Red, True, False)
         End Try
 
     End Sub
@@ -2020,7 +2017,7 @@ Public Class Form1
             End If
 
         Catch ex As Exception
-            LogMessage("Form1_FormClosing : " + ex.Message.ToString(), Color.Red, True, False)
+            LogMessage("Form1_FormClosing : " + ex.Message, Color.Red, True, False)
         End Try
 
     End Sub
@@ -2063,13 +2060,12 @@ Public Class Form1
 
                 End Select
 
-                Dim link As String = SERVER_URL + "check_card.php"
             Else
                 LogMessage("card non inserita", Color.Black, True, False)
                 WebBrowser1.Document.InvokeScript("showAlert", New Object() {"La card non è inserita nel lettore."})
             End If
         Catch ex As Exception
-            LogMessage("SetCardIdUtente : " + ex.Message.ToString(), Color.Red, True, False)
+            LogMessage("SetCardIdUtente : " + ex.Message, Color.Red, True, False)
         End Try
 
     End Function
@@ -2092,7 +2088,6 @@ Public Class Form1
             SoftwareCard.mcIdLicenza = CampoNumeroDeCodificato(DeComprimiCampo(LeggiDatiFromMemory(58, 3, ContenutoAccessCARD), 3), 1, 999999, 1)
             SoftwareCard.mcCliente = LeggiDatiFromMemory(63, 25, ContenutoAccessCARD)
 
-            Dim logmess As String = ""
             Dim j As Integer
             Dim t As Integer
 
@@ -2134,7 +2129,6 @@ Public Class Form1
                 j = j + 1
                 t = t + 4
             End While
-            logmess = logmess + vbCrLf + "gruppo:" + SoftwareCard.mcGruppo + " mcProprietario:" + SoftwareCard.mcProprietario + " mcNegozio:" + SoftwareCard.mcNegozio + "-mcTipoSW:" + SoftwareCard.mcTipoSW + "-mcIdLicenza:" + SoftwareCard.mcIdLicenza + "-mcCliente:" + SoftwareCard.mcCliente + vbCrLf
 
             Dim windowUrl As String = SERVER_URL + "check.php?cloudspace=" + EyescCloudSpace + "&action=checkaccesscard" + "&idutente=" + SoftwareCard.mcProprietario + "&idgruppo=" + SoftwareCard.mcGruppo + "&ragsoc=" + System.Net.WebUtility.UrlEncode(SoftwareCard.mcCliente) + "&refreshToken=" + System.Guid.NewGuid.ToString()
 
@@ -2182,42 +2176,41 @@ Public Class Form1
             lReturn = MCardChangePIN(hMCard, 0, strPinVuotoChipPiccolo, 3, strPinAccessCard, 3)
             LogMessage("FINE  - CAMBIO PIN (" + lReturn.ToString() + ")", Color.Black, True, False)
 
-            Dim data As Object
             Dim y As Integer
             Dim z As Integer
 
-            data = Me.ScriviDatiToCard(40, 10, CampiStringa("BsO39McCus", 10)) ' OGNI LETTERA = BYTE
+            Me.ScriviDatiToCard(40, 10, CampiStringa("BsO39McCus", 10)) ' OGNI LETTERA = BYTE
 
-            data = Me.ScriviDatiToCard(50, 1, ComprimiCampo(CampoNumeroCodificato(gruppo, 1, 255, 1), 1))
-
-
-            data = Me.ScriviDatiToCard(51, 2, ComprimiCampo(CampoNumeroCodificato(codice, 1, 9999, 1), 2))
-            data = Me.ScriviDatiToCard(53, 1, ComprimiCampo(CampoNumeroCodificato(1, 1, 255, 1), 1))
+            Me.ScriviDatiToCard(50, 1, ComprimiCampo(CampoNumeroCodificato(gruppo, 1, 255, 1), 1))
 
 
-            data = Me.ScriviDatiToCard(58, 3, ComprimiCampo(CampoNumeroCodificato(codice, 1, 999999, 1), 3))
-            data = Me.ScriviDatiToCard(63, 25, CampiStringa(ragsoc, 25))
+            Me.ScriviDatiToCard(51, 2, ComprimiCampo(CampoNumeroCodificato(codice, 1, 9999, 1), 2))
+            Me.ScriviDatiToCard(53, 1, ComprimiCampo(CampoNumeroCodificato(1, 1, 255, 1), 1))
+
+
+            Me.ScriviDatiToCard(58, 3, ComprimiCampo(CampoNumeroCodificato(codice, 1, 999999, 1), 3))
+            Me.ScriviDatiToCard(63, 25, CampiStringa(ragsoc, 25))
 
             'resetta i dati delle configurazioni card
             y = 0
             z = 0
             While y < 30
-                data = Me.ScriviDatiToCard(90 + z, 2, ComprimiCampo(CampoNumeroCodificato(0, 1, 9999, 1), 2))
-                data = Me.ScriviDatiToCard(92 + z, 1, "C")
-                data = Me.ScriviDatiToCard(93 + z, 1, "1")
+                Me.ScriviDatiToCard(90 + z, 2, ComprimiCampo(CampoNumeroCodificato(0, 1, 9999, 1), 2))
+                Me.ScriviDatiToCard(92 + z, 1, "C")
+                Me.ScriviDatiToCard(93 + z, 1, "1")
                 y = y + 1
                 z = z + 4
             End While
 
             'permessi della card creata
 
-            data = Me.ScriviDatiToCard(90, 2, ComprimiCampo(CampoNumeroCodificato(gruppo, 1, 9999, 1), 2)) ' MCATEGORIE.mcCId
-            data = Me.ScriviDatiToCard(92, 1, "G") ' "G" = UN GRUPPO DI CARDS OMOGENEI PER TIPO DI SOFTWARE
-            data = Me.ScriviDatiToCard(93, 1, "3") ' 1 = SOLO LETTORE, 2 = LETTORE E SCRITTORE, 3 = LETTORE, SCRITTORE E ASSEGNA PUNTI
+            Me.ScriviDatiToCard(90, 2, ComprimiCampo(CampoNumeroCodificato(gruppo, 1, 9999, 1), 2)) ' MCATEGORIE.mcCId
+            Me.ScriviDatiToCard(92, 1, "G") ' "G" = UN GRUPPO DI CARDS OMOGENEI PER TIPO DI SOFTWARE
+            Me.ScriviDatiToCard(93, 1, "3") ' 1 = SOLO LETTORE, 2 = LETTORE E SCRITTORE, 3 = LETTORE, SCRITTORE E ASSEGNA PUNTI
 
-            data = Me.ScriviDatiToCard(94, 2, ComprimiCampo(CampoNumeroCodificato(codice, 1, 9999, 1), 2))  'MCATEGORIE.mcUtente
-            data = Me.ScriviDatiToCard(96, 1, "P")
-            data = Me.ScriviDatiToCard(97, 1, "3")
+            Me.ScriviDatiToCard(94, 2, ComprimiCampo(CampoNumeroCodificato(codice, 1, 9999, 1), 2))  'MCATEGORIE.mcUtente
+            Me.ScriviDatiToCard(96, 1, "P")
+            Me.ScriviDatiToCard(97, 1, "3")
 
 
             If islogged Then
@@ -2229,7 +2222,7 @@ Public Class Form1
             End If
 
         Catch ex As Exception
-            MsgBox(ex.Message.ToString())
+            MsgBox(ex.Message)
         End Try
 
 
@@ -2256,16 +2249,15 @@ Public Class Form1
             lReturn = MCardChangePIN(hMCard, 0, codicePIN, 3, strPinAccessCard, 3)
             LogMessage("FINE  - CAMBIO PIN (" + lReturn.ToString() + ")", Color.Black, True, False)
 
-            Dim data As Object
 
-            data = Me.ScriviDatiToCard(40, 10, CampiStringa("BsO39McCus", 10)) ' OGNI LETTERA = BYTE
+            Me.ScriviDatiToCard(40, 10, CampiStringa("BsO39McCus", 10)) ' OGNI LETTERA = BYTE
 
-            data = Me.ScriviDatiToCard(50, 1, ComprimiCampo(CampoNumeroCodificato(gruppo, 1, 255, 1), 1))
-            data = Me.ScriviDatiToCard(51, 2, ComprimiCampo(CampoNumeroCodificato(codice, 1, 9999, 1), 2))
-            data = Me.ScriviDatiToCard(53, 1, ComprimiCampo(CampoNumeroCodificato(2, 1, 255, 1), 1))
+            Me.ScriviDatiToCard(50, 1, ComprimiCampo(CampoNumeroCodificato(gruppo, 1, 255, 1), 1))
+            Me.ScriviDatiToCard(51, 2, ComprimiCampo(CampoNumeroCodificato(codice, 1, 9999, 1), 2))
+            Me.ScriviDatiToCard(53, 1, ComprimiCampo(CampoNumeroCodificato(2, 1, 255, 1), 1))
 
-            data = Me.ScriviDatiToCard(58, 3, ComprimiCampo(CampoNumeroCodificato(codice, 1, 999999, 1), 3))
-            data = Me.ScriviDatiToCard(63, 25, CampiStringa(ragsoc, 25))
+            Me.ScriviDatiToCard(58, 3, ComprimiCampo(CampoNumeroCodificato(codice, 1, 999999, 1), 3))
+            Me.ScriviDatiToCard(63, 25, CampiStringa(ragsoc, 25))
 
             'resetta i dati delle configurazioni card
             Dim y As Integer
@@ -2275,21 +2267,21 @@ Public Class Form1
 
             z = 0
             While y < 30
-                data = Me.ScriviDatiToCard(90 + z, 2, ComprimiCampo(CampoNumeroCodificato(0, 1, 9999, 1), 2))
-                data = Me.ScriviDatiToCard(92 + z, 1, "C")
-                data = Me.ScriviDatiToCard(93 + z, 1, "1")
+                Me.ScriviDatiToCard(90 + z, 2, ComprimiCampo(CampoNumeroCodificato(0, 1, 9999, 1), 2))
+                Me.ScriviDatiToCard(92 + z, 1, "C")
+                Me.ScriviDatiToCard(93 + z, 1, "1")
                 y = y + 1
                 z = z + 4
             End While
 
             ' impostazioni varie della card
-            data = Me.ScriviDatiToCard(90, 2, ComprimiCampo(CampoNumeroCodificato(gruppo, 1, 9999, 1), 2)) ' MCATEGORIE.mcCId
-            data = Me.ScriviDatiToCard(92, 1, "G") ' "G" = UN GRUPPO DI CARDS OMOGENEI PER TIPO DI SOFTWARE
-            data = Me.ScriviDatiToCard(93, 1, "2") ' 1 = SOLO LETTORE, 2 = LETTORE E SCRITTORE, 3 = LETTORE, SCRITTORE E ASSEGNA PUNTI
+            Me.ScriviDatiToCard(90, 2, ComprimiCampo(CampoNumeroCodificato(gruppo, 1, 9999, 1), 2)) ' MCATEGORIE.mcCId
+            Me.ScriviDatiToCard(92, 1, "G") ' "G" = UN GRUPPO DI CARDS OMOGENEI PER TIPO DI SOFTWARE
+            Me.ScriviDatiToCard(93, 1, "2") ' 1 = SOLO LETTORE, 2 = LETTORE E SCRITTORE, 3 = LETTORE, SCRITTORE E ASSEGNA PUNTI
 
-            data = Me.ScriviDatiToCard(94, 2, ComprimiCampo(CampoNumeroCodificato(codice, 1, 9999, 1), 2))  'MCATEGORIE.mcUtente
-            data = Me.ScriviDatiToCard(96, 1, "P")
-            data = Me.ScriviDatiToCard(97, 1, "3")
+            Me.ScriviDatiToCard(94, 2, ComprimiCampo(CampoNumeroCodificato(codice, 1, 9999, 1), 2))  'MCATEGORIE.mcUtente
+            Me.ScriviDatiToCard(96, 1, "P")
+            Me.ScriviDatiToCard(97, 1, "3")
 
 
             If islogged Then
@@ -2302,7 +2294,7 @@ Public Class Form1
 
 
         Catch ex As Exception
-            MsgBox(ex.Message.ToString())
+            MsgBox(ex.Message)
 
         End Try
 
@@ -2349,7 +2341,7 @@ Public Class Form1
 
 
         Catch ex As Exception
-            MsgBox(ex.Message.ToString())
+            MsgBox(ex.Message)
 
         End Try
 
@@ -2399,7 +2391,7 @@ Public Class Form1
             End If
 
         Catch ex As Exception
-            LogMessage("WebBrowser1_Navigated : " + ex.Message.ToString(), Color.Red, True, False)
+            LogMessage("WebBrowser1_Navigated : " + ex.Message, Color.Red, True, False)
         End Try
 
 
@@ -2421,7 +2413,7 @@ Public Class Form1
             End If
 
         Catch ex As Exception
-            LogMessage("ClassNameExists : " + ex.Message.ToString(), Color.Red, True, False)
+            LogMessage("ClassNameExists : " + ex.Message, Color.Red, True, False)
             Return False
         End Try
 
@@ -2488,7 +2480,7 @@ Public Class Form1
             End If
 
         Catch ex As Exception
-            MsgBox(ex.Message.ToString())
+            MsgBox(ex.Message)
         End Try
 
     End Sub
@@ -2519,7 +2511,7 @@ Public Class Form1
             End If
 
         Catch ex As Exception
-            LogMessage("OnWork : " + ex.Message.ToString(), Color.Red, True, False)
+            LogMessage("OnWork : " + ex.Message, Color.Red, True, False)
         End Try
 
     End Sub
@@ -2548,7 +2540,7 @@ Public Class Form1
                 bkgPing.RunWorkerAsync()
             End If
         Catch ex As Exception
-            LogMessage("Timer1_Tick : " + ex.Message.ToString(), Color.Red, True, False)
+            LogMessage("Timer1_Tick : " + ex.Message, Color.Red, True, False)
         End Try
 
     End Sub
@@ -2627,7 +2619,7 @@ Public Class Form1
             End If
 
         Catch ex As Exception
-            LogMessage("TimerUpdateOffline_Tick : " + ex.Message.ToString(), Color.Red, True, False)
+            LogMessage("TimerUpdateOffline_Tick : " + ex.Message, Color.Red, True, False)
         End Try
 
     End Sub
@@ -2646,13 +2638,13 @@ Public Class Form1
                     key = GetMd5Hash(md5Hash, SoftwareCard.mcProprietario).ToString()
                 End Using
 
-                LogMessage(SoftwareCard.mcProprietario.ToString() + " -> md5 ->" + key.ToString(), Color.Black, True, False)
+                LogMessage(SoftwareCard.mcProprietario + " -> md5 ->" + key, Color.Black, True, False)
 
 
                 'Create New Request Object Webservice
                 Dim Datarequest As System.Net.WebRequest = System.Net.WebRequest.Create(SERVER_CLOUD + "webservice.php")
 
-                Dim param As String = "code=" + key.ToString()
+                Dim param As String = "code=" + key
 
                 'Parmeter to Post
                 Dim postDatabyte() As Byte = Encoding.ASCII.GetBytes(param)
@@ -2702,17 +2694,17 @@ Public Class Form1
                         IO.File.Move(configEyesCard.dbpath + "\CloudOfflineDbNew.mdb", configEyesCard.dbpath + "\CloudOfflineDb.mdb")
 
                     Catch ex As Exception
-                        LogMessage("Errore nella rinomina del db : " + ex.Message.ToString(), Color.Red, True, False)
+                        LogMessage("Errore nella rinomina del db : " + ex.Message, Color.Red, True, False)
                     End Try
 
                 Catch ex As Exception
-                    LogMessage("Errore nella compressione del db : " + ex.Message.ToString(), Color.Red, True, False)
+                    LogMessage("Errore nella compressione del db : " + ex.Message, Color.Red, True, False)
                 End Try
 
             End If
 
         Catch ex As Exception
-            LogMessage("RequestUpdateDBOffline : " + ex.Message.ToString(), Color.Red, True, False)
+            LogMessage("RequestUpdateDBOffline : " + ex.Message, Color.Red, True, False)
             RichiestoAggiornamentoDBOffline = True
         End Try
 
@@ -2739,7 +2731,7 @@ Public Class Form1
 
                     Dim strset2 As String() = Split(strsql, "::")
 
-                    Select Case strset2(0).ToString.ToUpper()
+                    Select Case strset2(0).ToUpper()
 
                         ' ESEGUO UNA QUERY DI AGGIORNAMENTO
                         Case "SQL"
@@ -2748,12 +2740,12 @@ Public Class Form1
                             Try
                                 command.ExecuteNonQuery()
                             Catch ex As Exception
-                                LogMessage("ERRORE IN SQL : " + ex.Message.ToString, Color.Red, True, False)
+                                LogMessage("ERRORE IN SQL : " + ex.Message, Color.Red, True, False)
                             End Try
                             LogMessage("SQL ESEGUITA : ", Color.Green, True, False)
 
                         Case "CONTA"
-                            LogMessage("TABELLA : " + strset2(1).ToString(), Color.Black, True, False)
+                            LogMessage("TABELLA : " + strset2(1), Color.Black, True, False)
 
                     End Select
 
@@ -2764,7 +2756,7 @@ Public Class Form1
             End Using
 
         Catch ex As Exception
-            LogMessage("executeUpdateDBSQL : " + ex.Message.ToString(), Color.Red, True, False)
+            LogMessage("executeUpdateDBSQL : " + ex.Message, Color.Red, True, False)
         End Try
 
 
@@ -2795,7 +2787,7 @@ Public Class Form1
                 Me.PanelLog.Height = 175
             End If
         Catch ex As Exception
-            LogMessage("label_aprichiudi_Click : " + ex.Message.ToString(), Color.Red, True, False)
+            LogMessage("label_aprichiudi_Click : " + ex.Message, Color.Red, True, False)
         End Try
 
     End Sub

@@ -59,7 +59,7 @@ Partial Public Class functions
                 End Using
             End Using
         Catch ex As Exception
-            Form1.LogMessage("ReadSoftware2Bsmart : " + ex.Message.ToString(), Color.Red, True, False)
+            Form1.LogMessage("ReadSoftware2Bsmart : " + ex.Message, Color.Red, True, False)
         End Try
     End Sub
 
