@@ -117,14 +117,14 @@ Public Class TReaderObject
         '
         LEventState = mSCardReaderState.dwEventState
         '
-        If ((LEventState And &H20) <> 0) Then
-            If ((LEventState And &H80) <> 0) Then
+        If ((LEventState And PCSC.TPCSC.SCARD_STATE_PRESENT) <> 0) Then
+            If ((LEventState And PCSC.TPCSC.SCARD_STATE_EXCLUSIVE) <> 0) Then
                 LCardState = PCSC.TPCSC.TCardState.csExclusive
             Else
-                If ((LEventState And &H100) <> 0) Then
+                If ((LEventState And PCSC.TPCSC.SCARD_STATE_INUSE) <> 0) Then
                     LCardState = PCSC.TPCSC.TCardState.csShared
                 Else
-                    If ((LEventState And &H200) <> 0) Then
+                    If ((LEventState And PCSC.TPCSC.SCARD_STATE_MUTE) <> 0) Then
                         LCardState = PCSC.TPCSC.TCardState.csBadCard
                     Else
                         LCardState = PCSC.TPCSC.TCardState.csAvailable
@@ -134,7 +134,7 @@ Public Class TReaderObject
         Else
             ' Card absent: either the empty bit or a zero-length ATR means no card. Anything else
             ' stays unknown.
-            If ((LEventState And &H10) <> 0) Then
+            If ((LEventState And PCSC.TPCSC.SCARD_STATE_EMPTY) <> 0) Then
                 LCardState = PCSC.TPCSC.TCardState.csNoCard
             Else
                 If mSCardReaderState.cbAtr = 0 Then
@@ -173,11 +173,11 @@ Public Class TReaderObject
                 LPreferredProtocol = PCSC.TPCSC.SCARD_PROTOCOL_T1
             Else
                 If mProtocolType = TPcscProtocol.prRaw Then
-                    LPreferredProtocol = 4
+                    LPreferredProtocol = PCSC.TPCSC.SCARD_PROTOCOL_RAW
                 Else
                     ' With no negotiated protocol the reconnect is not attempted and this code is
                     ' returned instead.
-                    Return &H80100004UI
+                    Return PCSC.TPCSC.SCARD_E_INVALID_PARAMETER
                 End If
             End If
         End If
@@ -199,7 +199,7 @@ Public Class TReaderObject
                 Else
                     ' An active protocol outside these three leaves the previous protocol type in
                     ' place.
-                    If LActiveProtocol = 4 Then
+                    If LActiveProtocol = PCSC.TPCSC.SCARD_PROTOCOL_RAW Then
                         mProtocolType = TPcscProtocol.prRaw
                     End If
                 End If
@@ -228,7 +228,7 @@ Public Class TReaderObject
         If ShareMode = PCSC.TPCSC.SCARD_SHARE_DIRECT Then
             ' Direct mode asks for no protocol, so the type ends as prNC and SCTransmit refuses to
             ' send.
-            LResult = PCSC.TPCSC.SCardConnect(mPCSCDeviceContext, LReaderName, PCSC.TPCSC.SCARD_SHARE_DIRECT, 0, mCardHandle,
+            LResult = PCSC.TPCSC.SCardConnect(mPCSCDeviceContext, LReaderName, PCSC.TPCSC.SCARD_SHARE_DIRECT, PCSC.TPCSC.SCARD_PROTOCOL_UNDEFINED, mCardHandle,
                                               LActiveProtocol)
         Else
             LResult = PCSC.TPCSC.SCardConnect(mPCSCDeviceContext, LReaderName, ShareMode, PCSC.TPCSC.SCARD_PROTOCOL_T0 +
@@ -241,7 +241,7 @@ Public Class TReaderObject
                 If LActiveProtocol = PCSC.TPCSC.SCARD_PROTOCOL_T1 Then
                     mProtocolType = TPcscProtocol.prT1
                 Else
-                    If LActiveProtocol = 4 Then
+                    If LActiveProtocol = PCSC.TPCSC.SCARD_PROTOCOL_RAW Then
                         mProtocolType = TPcscProtocol.prRaw
                     Else
                         mProtocolType = TPcscProtocol.prNC
@@ -287,7 +287,7 @@ Public Class TReaderObject
             Else
                 ' Only T0 and T1 connections can transmit. Any other protocol returns this code
                 ' without touching the card.
-                Return &H57
+                Return PCSC.TWinErrors.ERROR_INVALID_PARAMETER
             End If
         End If
         '
