@@ -1,4 +1,4 @@
-' Jobs 17-21: the offline databases, read and written through the Access engine stand-in.
+' The offline databases, read and written through the Access engine stand-in.
 <TestFixture()>
 Public Class OfflineDataTests
     Private archivi As String
@@ -71,7 +71,7 @@ Public Class OfflineDataTests
         StringAssert.DoesNotContain("Mario", page)
     End Sub
 
-    ' Job 18: the page's query reads, and changes nothing.
+    ' The page's query reads, and changes nothing.
     <Test()>
     Public Sub AQueryOfThePageGoesToItsCallback()
         Window().GetFromOfflineDB("DELETE FROM mms_slampdesk_card", "riga")
@@ -81,7 +81,7 @@ Public Class OfflineDataTests
         Assert.Less(page.IndexOf("script: riga(""{\""idcard\"":\""000456\"""), page.IndexOf("000123"))
     End Sub
 
-    ' Job 19: the portal's statements for the owner's code change the offline database.
+    ' The portal's statements for the owner's code change the offline database.
     <Test()>
     Public Sub ThePortalsUpdatesAreRunOnTheOfflineDatabase()
         Dim w As QuaroTia.Form1 = Window()
@@ -103,7 +103,7 @@ Public Class OfflineDataTests
         StringAssert.Contains("""idcard"":""000123"",""punti"":""60""", page)
     End Sub
 
-    ' Job 20: welrevia's rows with an idcard, in the card number's order, then importFinish; a row
+    ' The rows of welrevia with an idcard, in the card number's order, then importFinish; a row
     ' with a blank idcard, which Access's CDbl refuses, is left out.
     <Test()>
     Public Sub TheImportSendsEachCustomerWithACardThenFinishes()
@@ -133,7 +133,7 @@ Public Class OfflineDataTests
         StringAssert.DoesNotContain("Cliente4", page)
     End Sub
 
-    ' Job 21: the page's query reads, and changes nothing.
+    ' The page's query reads, and changes nothing.
     <Test()>
     Public Sub InnerDataSetGivesTheRowsOfSoftware2Bsmart()
         Run("software2bsmart.mdb", "CREATE TABLE negozi (codice INTEGER, nome TEXT)")

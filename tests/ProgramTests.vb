@@ -174,7 +174,7 @@ Public Class SetupAndSettingsTests
         Assert.IsFalse(w.PanelLog.Visible)
     End Sub
 
-    ' Job 25: the default browser gets a web page, and the shell no program in its place.
+    ' The default browser gets a web page, and the shell no program in its place.
     <Test()>
     Public Sub OnlyAWebPageGoesToTheDefaultBrowser()
         Dim program As String = Path.Combine(Cards, "programma.sh")
@@ -189,7 +189,7 @@ End Class
 <TestFixture()>
 Public Class ConnectionTests
 
-    ' Job 3: the portal gone -> offline page and "No Connection Available"; back -> start.php.
+    ' The portal gone -> offline page and "No Connection Available"; back -> start.php.
     <Test()>
     Public Sub ThePortalGoingAndComingSwitchesOfflineAndBackOnline()
         Dim w As QuaroTia.Form1 = Window()
@@ -206,7 +206,7 @@ Public Class ConnectionTests
         WaitUntil(Function() w.ToolStripConnectionStatus.Text = "Pronto", "the online state")
     End Sub
 
-    ' Job 3: a page that can't be loaded, or a page of the portal's host without the mark of its
+    ' A page that can't be loaded, or a page of the portal's host without the mark of its
     ' pages, switches offline; the next check brings the portal back.
     <Test()>
     Public Sub APageThatCantBeLoadedOrWithoutTheMarkSwitchesOfflineAndBackOnline()
@@ -244,7 +244,6 @@ Public Class CardTests
         Window().InitLoginPage()
     End Sub
 
-    ' Job 2.
     <Test()>
     Public Sub DetachingAndAttachingTheReaderUpdatesTheStatusBar()
         Dim w As QuaroTia.Form1 = Window()
@@ -254,7 +253,7 @@ Public Class CardTests
         WaitUntil(Function() w.ToolStripCardReader.Text.StartsWith("CardReader Connected"), "the reader back")
     End Sub
 
-    ' Jobs 5 and 6: a blank family card asks the page to initialise it; initEyesCard writes it.
+    ' A blank family card asks the page to initialise it; initEyesCard writes it.
     <Test()>
     Public Sub ABlankFamilyCardIsInitialisedAndThenShownWithItsOwnerAndGroup()
         Dim w As QuaroTia.Form1 = Window()
@@ -314,7 +313,7 @@ Public Class CardTests
         WaitFor("check_card.php", from)
     End Sub
 
-    ' Job 7: the points go on the card, and the card is shown again.
+    ' The points go on the card, and the card is shown again.
     <Test()>
     Public Sub UpdatingPointsWritesThemOnTheCard()
         InitialisedFamilyCard()
@@ -338,7 +337,7 @@ Public Class CardTests
         Return WaitFor("check_card.php", from)
     End Function
 
-    ' Jobs 8 and 9: a gift card is initialised, then another owner may not write it.
+    ' A gift card is initialised, then another owner may not write it.
     <Test()>
     Public Sub AGiftCardIsInitialisedAndAnotherOwnerMayNotWriteIt()
         StringAssert.Contains("tipocard=gift&idutente=7&idcard=000900", InitialisedGiftCard())
@@ -351,7 +350,7 @@ Public Class CardTests
         Assert.AreEqual("000100", CardMemory(Reader).Substring(28, 6))
     End Sub
 
-    ' Jobs 10 and 11: a blank card made an access card reads back as one, with the values given.
+    ' A blank card made an access card reads back as one, with the values given.
     <Test()>
     Public Sub ABlankCardMadeAnAccessCardIsReadAsOne()
         Dim w As QuaroTia.Form1 = Window()
@@ -368,7 +367,7 @@ Public Class CardTests
         Assert.IsTrue(w.SoftwareCard.msPermessi(0).Punti)
     End Sub
 
-    ' Job 12, with PIN bytes 80-9F (which code page 1252 holds elsewhere than Latin-1).
+    ' CambiaPin with PIN bytes 80-9F (which code page 1252 holds elsewhere than Latin-1).
     <Test()>
     Public Sub CambiaPinChangesTheCardsPin()
         Dim w As QuaroTia.Form1 = Window()
@@ -380,7 +379,7 @@ Public Class CardTests
         StringAssert.Contains("PIN=9C41E9", File.ReadAllText(Path.Combine(Cards, Reader + ".card")))
     End Sub
 
-    ' Jobs 13 and 11, logged in: the gift card's reset keeps its id; then made an access card, it
+    ' Logged in: the gift card's reset keeps its id; then made an access card, it
     ' reads as one once out of the session.
     <Test()>
     Public Sub AResetGiftCardMadeAnAccessCardWhileLoggedInIsReadAsOne()
@@ -404,7 +403,7 @@ Public Class CardTests
         WaitFor("script: cb(""43"")", from)
     End Sub
 
-    ' Jobs 13 and 14: the reset writes the header; SetCardIdUtente rewrites the owner.
+    ' The reset writes the header; SetCardIdUtente rewrites the owner.
     <Test()>
     Public Sub TheResetAndTheNewOwnerAreWrittenOnTheFamilyCard()
         InitialisedFamilyCard()
@@ -415,7 +414,7 @@ Public Class CardTests
         Assert.AreEqual("--", CardMemory(Reader).Substring(24, 2))
     End Sub
 
-    ' Job 15: the card taken out while logged in goes back to start.php, or rinnova.php.
+    ' The card taken out while logged in goes back to start.php, or rinnova.php.
     <Test()>
     Public Sub TakingTheCardOutGoesBackToTheStartOrTheRenewal()
         InitialisedFamilyCard()
@@ -434,7 +433,6 @@ Public Class CardTests
         End Try
     End Sub
 
-    ' Job 16.
     <Test()>
     Public Sub InSilentModeAnInsertedCardIsNotRead()
         LogIn("7")
@@ -476,7 +474,6 @@ Public Class CardTests
         WaitUntil(Function() w.ToolStripConnectionStatus.Text = "Pronto", "the online state", 15)
     End Sub
 
-    ' Job 7, with no card.
     <Test()>
     Public Sub UpdatingPointsWithNoCardTellsThePage()
         Dim from As Integer = Seen()
@@ -489,7 +486,7 @@ End Class
 <TestFixture()>
 Public Class StartTests
 
-    ' Jobs 1 and 24: started, it answers the page's calls; closeProgram() ends it.
+    ' Started, it answers the page's calls; closeProgram() ends it.
     <Test()>
     Public Sub ThePageCallsTheStartedProgramAndCloseProgramEndsIt()
         Window()
