@@ -46,7 +46,7 @@ Public Class Form1
     Public Shared eseguiImportazione As Boolean
 
     Public Shared islogged As Boolean 'verifica se è loggato con webservice
-    Public Shared mustPay As Boolean 'verifica se deve ricaricare la card
+    Public Shared mustPay As Boolean 'verifica se deve rinnovare (rinnova.php)
     Public Shared ricreaCard As Boolean 'verifica se deve ricaricare la card
 
     ' PER IL CONTROLLO DELLA CONNESSIONE
