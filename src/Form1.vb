@@ -1539,12 +1539,12 @@ Public Class Form1
 
                             Dim cidutente As String = LeggiDatiFromMemory(35, 3, ContenutoAccessCARD)
                             Dim idutente As Double = CampoNumeroDeCodificato(DeComprimiCampo(cidutente, 3), 1, 999999, 1)
-                            Dim cardcode As String = System.Net.WebUtility.UrlEncode(ContenutoAccessCARD)
+                            Dim contenutogift As String = System.Net.WebUtility.UrlEncode(ContenutoAccessCARD)
 
                             param = "tipocard=gift" + _
                                         "&idutente=" + idutente.ToString() + _
                                         "&valore=" + valoregift + _
-                                        "&contenuto=" + cardcode
+                                        "&contenuto=" + contenutogift
 
 
                             WebBrowser1.ObjectForScripting = Me
