@@ -47,7 +47,7 @@ Public Partial Class functions
             ' Log the connection string with the Pwd value replaced by ***.
             Form1.LogMessage(Regex.Replace(odbc_connString, "Pwd=[^;]*", "Pwd=***"), Color.Black, True, False)
 
-            'Query per pazienti
+            'Query per pazienti: a row with a blank idcard is left out, so that CDbl never sees one
             odbc_cmdString = "SELECT *, format([datanascita], 'yyyy-MM-dd') as dataformattata from welrevia where nome<>'' and Trim(idcard)<>'' order by CDbl(idcard)"
 
             ' create objects for database access
@@ -67,11 +67,6 @@ Public Partial Class functions
                     ' And evaluates both sides, so Read advances before the flag is checked.
                     While (odbc_dataReader.Read() And Form1.eseguiImportazione)
                         Try
-
-                            ' Rows with a blank idcard are skipped and never sent to the page.
-                            If (Trim(odbc_dataReader.Item("idcard")) = "") Then
-                                Continue While
-                            End If
 
                             'Imposto una variabile testuale 'schema_comp' partendo da '{' che verrà compilata con i dati dal db
                             Dim schema_comp As String = "{"
@@ -121,10 +116,9 @@ Public Partial Class functions
         End Try
     End Function
 
-    Public Shared Async Function WaitAsynchronouslyAsync() As Task(Of String)
+    Public Shared Async Function WaitAsynchronouslyAsync() As Task
 
         Await Task.Delay(1000)
-        Return "InsertToDb lanciato"
 
     End Function
 

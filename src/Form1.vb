@@ -1011,7 +1011,7 @@ Public Class Form1
             If ErrorCode = 0 Then
                 LogMessage(FunctionName + " succeeded.", Color.Green, True, False)
             ElseIf ErrorCode > PCSC.TPCSC.SCARD_ERROR_BASE Then
-                Me.LogMessage(String.Format(FunctionName + " failed with PC/SC error code 0x{0:X8} " & "(" & mPCSCRaw.ScErrToSymbol(ErrorCode) & ").", ErrorCode), Color.Red, True, False)
+                Me.LogMessage(String.Format(FunctionName + " failed with PC/SC error code 0x{0:X8} (" & mPCSCRaw.ScErrToSymbol(ErrorCode) & ").", ErrorCode), Color.Red, True, False)
             Else
                 LogMessage("SCardTransmit failed with Windows error code " + ErrorCode.ToString(), Color.Black, True, False)
             End If
